@@ -1,0 +1,98 @@
+Imports Bricscad.ApplicationServices
+Imports Teigha.DatabaseServices
+Imports Teigha.Geometry
+Imports RKVBase
+
+Namespace RKV
+Public Class MultiLayout
+
+    ''' <summary>
+    ''' Bewertet alle Elemente eines Layouts
+    ''' </summary>
+    ''' <param name="PathFromMultiImp">enthält das Verzeichnis in dem die RKV Export Strukur angelegt wurde</param>
+    Public Shared Sub BewerteElemLayout(ByVal acaddoc As Document, ByVal tmpLay As TORTERIOLayout,
+                                        ByRef ResObjects As List(Of RKVResultObj), ByVal Layoutpnts As Teigha.Geometry.Point3dCollection,
+                                        ByVal RKVSett As RKVSettings, ByVal PathFromMultiImp As String, ByVal RebaulidStructure As Boolean)
+        Dim layMgr As LayoutManager = LayoutManager.Current
+        Dim actlayout = layMgr.CurrentLayout
+        Dim tr As Teigha.DatabaseServices.Transaction = Nothing
+
+        Try
+
+            Dim dwgPnts As Teigha.Geometry.Point2dCollection = Nothing
+            Dim OutDir = My.Settings.ExportDwfXml_OutputDirectory
+
+            If RebaulidStructure Then
+                ' Mirrors the drawing's path below the export root. This needs acaddoc.Name to be
+                ' at least as long as that root setting.
+                OutDir = OutDir & acaddoc.Name.Substring(My.Settings.ExportDwfXml_OutputDirectory.Length)
+            End If
+
+            If Not System.IO.Directory.Exists(OutDir) Then System.IO.Directory.CreateDirectory(OutDir)
+
+            Dim doc As BricscadApp.AcadDocument = TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(acaddoc, True)
+            actlayout = layMgr.CurrentLayout
+
+            tr = acaddoc.TransactionManager.StartTransaction()
+            Dim DwfFullName As String = DrareLin.getDwfFullName(acaddoc, tmpLay, OutDir)
+
+            'Alle Elemente durchlaufen
+            For Each rkvResObj In ResObjects
+                Dim Tramact As Teigha.DatabaseServices.Transaction = tr
+                ' Xref elements are read through their own xref transaction.
+                If rkvResObj.pIsFromXRef Then Tramact = RKVConfigDb.GetXrefTrAct(rkvResObj.XRefDwgName, rkvResObj.XRefHandle)
+
+                If rkvResObj.pOrigEntInModelSpace OrElse rkvResObj.pIsFromXRef Then
+
+                    Dim bwrtVal = GetBewertVal(Tramact, rkvResObj, Layoutpnts, RKVSett)
+                    If bwrtVal > 0 Then
+                        Dim bwert As New TORTERIOLayoutBewert(tmpLay.Layoutname, bwrtVal, DrareLin.getDwfFullName(acaddoc, tmpLay, OutDir))
+                        If rkvResObj.Layouts Is Nothing Then rkvResObj.Layouts = New SortedList(Of String, TORTERIOLayoutBewert)
+                        ' SortedList.Add throws if this layout name is already present. The Catch
+                        ' then ends the run for all remaining elements.
+                        rkvResObj.Layouts.Add(bwert.LayoutName, bwert)
+                    End If
+                Else
+                    Dim BaseEnt = CType(Tramact.GetObject(rkvResObj.pOrigEntID, OpenMode.ForRead), Teigha.DatabaseServices.Entity)
+                    Dim BaseEntbtr = CType(Tramact.GetObject(BaseEnt.BlockId, OpenMode.ForRead), Teigha.DatabaseServices.BlockTableRecord)
+                    Dim layout = CType(Tramact.GetObject(BaseEntbtr.LayoutId, OpenMode.ForRead), Teigha.DatabaseServices.Layout)
+                    ' Paper-space elements are not measured. They score 100 only on their own
+                    ' layout, with names compared case-insensitively.
+                    If layout.LayoutName.ToLower = tmpLay.Layoutname.ToLower Then
+                        Dim bwert As New TORTERIOLayoutBewert(tmpLay.Layoutname, 100, DrareLin.getDwfFullName(acaddoc, tmpLay, OutDir))
+                        If rkvResObj.Layouts Is Nothing Then rkvResObj.Layouts = New SortedList(Of String, TORTERIOLayoutBewert)
+                        If Not rkvResObj.Layouts.ContainsKey(layout.LayoutName) Then rkvResObj.Layouts.Add(layout.LayoutName, bwert)
+                    End If
+                End If
+            Next
+            tr.Dispose()
+
+        Catch ex As Exception
+            If tr IsNot Nothing Then tr.Dispose()
+        End Try
+    End Sub
+
+    Private Shared Function GetBewertVal(ta As Transaction, obj As RKVResultObj, ByVal ViewpPnts As Point3dCollection, ByVal RKVSett As RKVSettings) As Integer
+        ' A point element is rated by its single point. Other elements are rated by vertices
+        ' segmented at the hatch outline distance.
+        Dim votringpnts = If(TypeOf (obj) Is RKVResultPoint, New Point3dCollection, obj.getSegmentedVertizes(ta, RKVSett.RKVImport_Hatch2OutlineSegDist))
+        If TypeOf (obj) Is RKVResultPoint Then votringpnts.Add(CType(obj, RKVResultPoint).Point)
+
+        Dim nrMatches As Integer = 0
+        If votringpnts IsNot Nothing AndAlso votringpnts.Count > 0 Then
+
+            For Each Pnt As Point3d In votringpnts
+                If TORTERIOMath.PointInArea(Pnt, ViewpPnts) Then
+                    nrMatches = nrMatches + 1
+                End If
+            Next
+            ' Division here is floating, and CInt rounds half to even. So 2 of 3 points inside
+            ' gives 66.67, rated 67. 1 of 200 gives 0.5, rated 0, so no entry is made.
+            Return CInt(nrMatches / votringpnts.Count * 100)
+        End If
+        ' An element with no points rates 0.
+        Return 0
+    End Function
+End Class
+
+End Namespace

@@ -260,7 +260,7 @@ Namespace My
 
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("0.5")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("5")>  _
         Public Property RKVImport_Hatch2OutlineSegDist() As Double
             Get
                 Return CType(Me("RKVImport_Hatch2OutlineSegDist"),Double)

@@ -15,9 +15,8 @@ Public Class CommandTests
 
     <Fact>
     Public Sub ExportWritesTheLayoutXmlWithTheElementsItsViewportShows()
-        Dim sw As New IO.StringWriter : Console.SetOut(sw)
-        Host.Run("RKVEXPORT")
-        Assert.True(IO.File.Exists(Host.OutputFile("Plan-EG.xml")), sw.ToString)
+        Dim CommandLine As String = Host.Run("RKVEXPORT")
+        Assert.True(IO.File.Exists(Host.OutputFile("Plan-EG.xml")), CommandLine)
 
         Dim Doc As XDocument = XDocument.Load(Host.OutputFile("Plan-EG.xml"))
         Dim Instances = Doc.Descendants("ISHGGroupInstance").Select(Function(e) e.Attribute("X").Value & "," & e.Attribute("Y").Value).ToList()

@@ -21,9 +21,18 @@ Public Class TestHost
         Application.DocumentManager.MdiActiveDocument = Doc
     End Sub
 
-    Public Sub Run(ByVal CommandName As String)
-        RKVExampleHost.Program.RunCommand(CommandName)
-    End Sub
+    ''' <summary>Calls the command as the host does; returns what it wrote to the command line.</summary>
+    Public Function Run(ByVal CommandName As String) As String
+        Dim CommandLine As New IO.StringWriter()
+        Dim Console0 As IO.TextWriter = Console.Out
+        Console.SetOut(CommandLine)
+        Try
+            RKVExampleHost.Program.RunCommand(CommandName)
+        Finally
+            Console.SetOut(Console0)
+        End Try
+        Return CommandLine.ToString()
+    End Function
 
     Public Function OutputFile(ByVal Name As String) As String
         Return IO.Path.Combine(OutputDir, Name)

@@ -27,4 +27,61 @@ Public Class CommandTests
         Assert.Equal("GAS*", Doc.Descendants("LayerSetting").Single().Value)
     End Sub
 
+    <Fact>
+    Public Sub ExportPlotsTheLayoutWithoutLayer0AndTurnsLayer0OnAgain()
+        Host.Run("RKVEXPORT")
+
+        Dim Dwf As String = IO.File.ReadAllText(Host.OutputFile("Plan-EG.dwf"))
+        Assert.Contains("Layout1", Dwf)
+        Assert.Contains("GAS_LEITUNG", Dwf)
+        Assert.DoesNotContain(vbTab & "0" & vbTab, Dwf)
+        Dim ViewportXml As String = IO.File.ReadAllText(Host.OutputFile("Plan-EG_~Viewp~_.xml"))
+        Assert.Contains("TORTERIOAcadViewport", ViewportXml)
+        Assert.Contains("<x>-100</x>", ViewportXml)
+        Using TrAct As Transaction = Host.Doc.TransactionManager.StartTransaction()
+            Dim Layers As LayerTable = TrAct.GetObject(Host.Doc.Database.LayerTableId, OpenMode.ForRead)
+            Assert.False(CType(TrAct.GetObject(Layers("0"), OpenMode.ForRead), LayerTableRecord).IsOff)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ExportWithCopyLayoutPlotsACopyOfTheLayout()
+        Dim Config As String = Host.OutputFile("CopyConfig.xml")
+        IO.File.WriteAllText(Config, IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RKVConfig.xml")).Replace("<CopyLayout>false</CopyLayout>", "<CopyLayout>true</CopyLayout>"))
+        TORTERIO.My.MySettings.Default.RKVConfigFile = Config
+
+        Host.Run("RKVEXPORT")
+
+        Assert.Contains("Page 1: Layout1~Print", IO.File.ReadAllText(Host.OutputFile("Plan-EG.dwf")))
+        Assert.True(IO.File.Exists(Host.OutputFile("Plan-EG_~Viewp~_.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub ExportStopsWithItsMessageWhenThePrinterIsBlank()
+        TORTERIO.My.MySettings.Default.ExportDwf_Printer = " "
+
+        Dim CommandLine As String = Host.Run("RKVEXPORT")
+
+        Assert.Contains("Kein Dwf-Printer", CommandLine)
+        Assert.Empty(IO.Directory.GetFiles(Host.OutputDir))
+    End Sub
+
+    <Fact>
+    Public Sub HatchOutlineAddsThePickedHatchsOutlineAndNothingWithoutAPick()
+        Dim Before As Integer = Host.Entities(BlockTableRecord.ModelSpace).Count
+        Host.Run("RKVHATCHOUTLINE")
+        Assert.Equal(Before, Host.Entities(BlockTableRecord.ModelSpace).Count)
+
+        Host.Doc.Editor.QueuePick(RKVExampleHost.SampleDrawing.HatchId)
+        Host.Run("RKVHATCHOUTLINE")
+
+        Dim Outline As Polyline = Assert.IsType(Of Polyline)(Host.Entities(BlockTableRecord.ModelSpace).Last())
+        Assert.Equal(Before + 1, Host.Entities(BlockTableRecord.ModelSpace).Count)
+        Dim Corners = Enumerable.Range(0, Outline.NumberOfVertices).Select(Function(i) Outline.GetPoint2dAt(i)).ToList()
+        Assert.Equal(120, Corners.Min(Function(p) p.X))
+        Assert.Equal(160, Corners.Max(Function(p) p.X))
+        Assert.Equal(100, Corners.Max(Function(p) p.Y))
+        Assert.True(Outline.Closed)
+    End Sub
+
 End Class

@@ -15,6 +15,7 @@ Public Class TestHost
 
     Public Sub New()
         TORTERIO.My.MySettings.Default.Reset()
+        IO.Directory.CreateDirectory(OutputDir)
         TORTERIO.My.MySettings.Default.ExportDwfXml_OutputDirectory = OutputDir
         TORTERIO.TORTERIOTools.TORTERIOMessaging.Clear()
         Doc = RKVExampleHost.SampleDrawing.Build(IO.Path.Combine(OutputDir, "Plan.dwg"))

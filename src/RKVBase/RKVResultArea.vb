@@ -19,7 +19,8 @@ Public Class RKVResultArea
 
     ''' <summary>
     ''' The points of the hatch's outer outline (the largest one), arcs segmented at segDist, at
-    ''' elevation 0. Holes are left out. Nothing when the hatch gives no outline.
+    ''' elevation 0. Holes inside it come joined into that outline (cHatchOutline.CleanPolys), not
+    ''' left out. Nothing when the hatch gives no outline.
     ''' </summary>
     Public Overrides Function getSegmentedVertizes(ByVal ta As Transaction, ByVal segDist As Double) As Point3dCollection
         Dim ReturnValue As Point3dCollection = Nothing

@@ -87,7 +87,7 @@ Public Class TORTERIOCurveSegmented
         If SegValue <= 0 Then Throw New ArgumentException("Der Segmentwert muss größer als 0 sein (" & SegValue & ")")
         Dim Dist0 As Double = c.GetDistanceAtParameter(Par0)
         Dim Length As Double = System.Math.Abs(c.GetDistanceAtParameter(Par1) - Dist0)
-        Dim ReturnValue As Integer = System.Math.Max(1, CInt(System.Math.Ceiling(Length / SegValue)))
+        Dim ReturnValue As Integer = System.Math.Max(1, CInt(System.Math.Ceiling((Length - Tol) / SegValue)))
         For Tries As Integer = 1 To 10
             Dim Longest As Double = 0
             Dim DistBefore As Double = Dist0

@@ -84,4 +84,31 @@ Public Class CommandTests
         Assert.True(Outline.Closed)
     End Sub
 
+    <Fact>
+    Public Sub ExportWritesOneFilePerTradeWithoutSingleDocument()
+        TORTERIO.My.MySettings.Default.ExportSingleDocument = False
+
+        Host.Run("RKVEXPORT")
+
+        Assert.Equal(2, XDocument.Load(Host.OutputFile("Plan-EG_Gas.xml")).Descendants("ISHGGroupInstance").Count())
+        Assert.Equal(2, XDocument.Load(Host.OutputFile("Plan-EG_Raum.xml")).Descendants("ISHGPolyLine").Count())
+        Assert.False(IO.File.Exists(Host.OutputFile("Plan-EG.xml")))
+    End Sub
+
+    <Fact>
+    Public Sub ExportWritesPointsAsIconsWhenTheSymbolImageIsFound()
+        Using Symbol As New System.Drawing.Bitmap(8, 8)
+            Symbol.Save(Host.OutputFile("GASVENTIL.png"), System.Drawing.Imaging.ImageFormat.Png)
+        End Using
+        Dim Config As String = Host.OutputFile("IconConfig.xml")
+        IO.File.WriteAllText(Config, IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "RKVConfig.xml")).Replace("<CadLayers>GAS_*</CadLayers>", "<CadLayers>GAS_*</CadLayers><ExportXmlSymbPath>" & Host.OutputDir & "</ExportXmlSymbPath>"))
+        TORTERIO.My.MySettings.Default.RKVConfigFile = Config
+
+        Host.Run("RKVEXPORT")
+
+        Dim Doc As XDocument = XDocument.Load(Host.OutputFile("Plan-EG.xml"))
+        Assert.Equal(2, Doc.Descendants("ISHGIcon").Count())
+        Assert.Empty(Doc.Descendants("ISHGGroupInstance"))
+    End Sub
+
 End Class

@@ -86,7 +86,7 @@ Public Module SampleDrawing
         Return BlockId
     End Function
 
-    Private Sub AddBlockRef(ByVal Space As BlockTableRecord, ByVal BlockId As ObjectId, ByVal Position As Point3d, ByVal LayerName As String, ByVal Values() As String)
+    Public Sub AddBlockRef(ByVal Space As BlockTableRecord, ByVal BlockId As ObjectId, ByVal Position As Point3d, ByVal LayerName As String, ByVal Values() As String)
         Dim BlkRef As New BlockReference(Position, BlockId)
         Append(Space, BlkRef, LayerName)
         Dim Block As BlockTableRecord = BlockId.GetObject(OpenMode.ForRead)

@@ -5,8 +5,11 @@
 ' Choices of this stand-in:
 ' - Transactions: GetObject returns the stored object itself (its exact class) and throws for a
 '   null, unknown or erased id. Every change applies to the drawing at once, whatever the open
-'   mode. Commit, Abort and Dispose do nothing more: there is NO rollback (not for a transaction
-'   disposed without Commit, nor for nested ones).
+'   mode. A transaction started while another is open is nested in it. The first time an object
+'   is opened ForWrite through a transaction, it notes the object's fields (lists copied); Commit
+'   hands its notes to the enclosing transaction (which keeps an earlier note of its own), and
+'   Dispose without Commit puts the noted fields back. Objects not opened ForWrite through it
+'   (e.g. a layout made by LayoutManager.CreateLayout) are not rolled back.
 ' - Extents3d: a fresh value (New Extents3d()) is EMPTY: MinPoint = MaxPoint = origin, it takes no
 '   part in a union (AddPoint / AddExtents on it give just what is added), and all empty values
 '   are equal under =. So an empty value never pins a union to the origin.
@@ -452,34 +455,47 @@ Namespace Teigha.DatabaseServices
     Public Class TransactionManager
         Private ReadOnly mDatabase As Database
 
+        ''' <summary>The open transactions, the outermost first.</summary>
+        Friend ReadOnly mOpen As New List(Of Transaction)
+
         Friend Sub New(db As Database)
             mDatabase = db
         End Sub
 
+        ''' <summary>Nested in the innermost open transaction, if there is one.</summary>
         Public Function StartTransaction() As Transaction
-            Return New Transaction(mDatabase)
+            Dim tr As New Transaction(mDatabase, Me)
+            mOpen.Add(tr)
+            Return tr
         End Function
     End Class
 
-    ''' <summary>Opens the stored objects; changes apply at once, and Commit, Abort and Dispose do
-    ''' nothing more (no rollback).</summary>
+    ''' <summary>Opens the stored objects; changes apply at once. Dispose without Commit puts back
+    ''' the objects opened ForWrite through it, nested commits included.</summary>
     Public Class Transaction
         Implements IDisposable
 
         Private ReadOnly mDatabase As Database
+        Private ReadOnly mManager As TransactionManager
 
-        Friend Sub New(db As Database)
+        ''' <summary>Each object's fields as they were when first opened ForWrite through this.</summary>
+        Private ReadOnly mNotes As New Dictionary(Of DBObject, Object())
+
+        Friend Sub New(db As Database, manager As TransactionManager)
             mDatabase = db
+            mManager = manager
         End Sub
 
         ''' <summary>The stored object; throws for a null, unknown or erased id.</summary>
         Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
-            Return Open(id, False)
+            Return GetObject(id, mode, False)
         End Function
 
         ''' <summary>The stored object; an erased one only when openErased is True.</summary>
         Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
-            Return Open(id, openErased)
+            Dim obj As DBObject = Open(id, openErased)
+            If mode = OpenMode.ForWrite AndAlso Not mNotes.ContainsKey(obj) Then mNotes.Add(obj, obj.SaveState())
+            Return obj
         End Function
 
         Friend Shared Function Open(id As ObjectId, openErased As Boolean) As DBObject
@@ -496,13 +512,26 @@ Namespace Teigha.DatabaseServices
             If add AndAlso obj.Database Is Nothing Then mDatabase.AddObject(obj, New ObjectId())
         End Sub
 
+        ''' <summary>Ends the transaction; its notes go to the enclosing one.</summary>
         Public Sub Commit()
+            Dim index As Integer = mManager.mOpen.IndexOf(Me)
+            If index > 0 Then
+                Dim outer As Transaction = mManager.mOpen(index - 1)
+                For Each note As KeyValuePair(Of DBObject, Object()) In mNotes
+                    If Not outer.mNotes.ContainsKey(note.Key) Then outer.mNotes.Add(note.Key, note.Value)
+                Next
+            End If
+            mNotes.Clear()
+            mManager.mOpen.Remove(Me)
         End Sub
 
-        Public Sub Abort()
-        End Sub
-
+        ''' <summary>After Commit nothing more; else puts the noted objects back and ends.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
+            For Each note As KeyValuePair(Of DBObject, Object()) In mNotes
+                note.Key.RestoreState(note.Value)
+            Next
+            mNotes.Clear()
+            mManager.mOpen.Remove(Me)
         End Sub
     End Class
 
@@ -577,6 +606,34 @@ Namespace Teigha.DatabaseServices
             copy.mErased = False
             copy.AfterClone()
             Return copy
+        End Function
+
+        ''' <summary>The values of this object's fields, lists copied (a transaction's note).</summary>
+        Friend Function SaveState() As Object()
+            Return StateFields().Select(Function(f) CopyList(f.GetValue(Me))).ToArray()
+        End Function
+
+        ''' <summary>Puts back the fields noted by SaveState.</summary>
+        Friend Sub RestoreState(state As Object())
+            Dim fields As List(Of Reflection.FieldInfo) = StateFields()
+            For i As Integer = 0 To fields.Count - 1
+                fields(i).SetValue(Me, CopyList(state(i)))
+            Next
+        End Sub
+
+        Private Function StateFields() As List(Of Reflection.FieldInfo)
+            Dim result As New List(Of Reflection.FieldInfo)
+            Dim t As Type = Me.GetType()
+            While t IsNot Nothing
+                result.AddRange(t.GetFields(Reflection.BindingFlags.Instance Or Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.DeclaredOnly))
+                t = t.BaseType
+            End While
+            Return result
+        End Function
+
+        Private Shared Function CopyList(value As Object) As Object
+            If TypeOf value Is IList AndAlso value.GetType().IsGenericType Then Return Activator.CreateInstance(value.GetType(), value)
+            Return value
         End Function
 
         ''' <summary>Ids still refer to an erased object, but opening it throws.</summary>

@@ -29,12 +29,23 @@ Public Class CommandTests
 
     <Fact>
     Public Sub ExportPlotsTheLayoutWithoutLayer0AndTurnsLayer0OnAgain()
+        '+++ a second export layout: the title block on a new layout with its floating viewport
+        Using TrAct As Transaction = Host.Doc.TransactionManager.StartTransaction()
+            Dim Blocks As BlockTable = TrAct.GetObject(Host.Doc.Database.BlockTableId, OpenMode.ForRead)
+            Dim Layout2 As Layout = TrAct.GetObject(LayoutManager.Current.CreateLayout("Layout2"), OpenMode.ForRead)
+            RKVExampleHost.SampleDrawing.AddBlockRef(TrAct.GetObject(Layout2.BlockTableRecordId, OpenMode.ForWrite), Blocks("RKV_RAHMEN"), New Teigha.Geometry.Point3d(5, 5, 0), "RAHMEN", {"OG", "", "H2"})
+            TrAct.Commit()
+        End Using
+
         Host.Run("RKVEXPORT")
 
         Dim Dwf As String = IO.File.ReadAllText(Host.OutputFile("Plan-EG.dwf"))
         Assert.Contains("Layout1", Dwf)
         Assert.Contains("GAS_LEITUNG", Dwf)
         Assert.DoesNotContain(vbTab & "0" & vbTab, Dwf)
+        Dim Dwf2 As String = IO.File.ReadAllText(Host.OutputFile("Plan-OG.dwf"))
+        Assert.Contains("Layout2", Dwf2)
+        Assert.DoesNotContain(vbTab & "0" & vbTab, Dwf2)
         Dim ViewportXml As String = IO.File.ReadAllText(Host.OutputFile("Plan-EG_~Viewp~_.xml"))
         Assert.Contains("TORTERIOAcadViewport", ViewportXml)
         Assert.Contains("<x>-100</x>", ViewportXml)

@@ -20,8 +20,6 @@ Namespace Bricscad.ApplicationServices
 
     ''' <summary>The open documents and the active one.</summary>
     Public Class DocumentCollection
-        Implements IEnumerable
-
         Private ReadOnly mItems As New List(Of Document)
         Private mActive As Document
 
@@ -47,10 +45,6 @@ Namespace Bricscad.ApplicationServices
             MdiActiveDocument = doc
             Return doc
         End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mItems.GetEnumerator()
-        End Function
     End Class
 
     ''' <summary>One open drawing: its file name, database, editor and COM view.</summary>
@@ -62,7 +56,6 @@ Namespace Bricscad.ApplicationServices
 
         ''' <summary>True while a layout's floating viewport is active (MSPACE); Editor and COM MSpace share it.</summary>
         Friend InModelSpace As Boolean
-        Friend LockCount As Integer
 
         Friend Sub New(db As Database, name As String)
             mDatabase = db
@@ -115,14 +108,10 @@ Namespace Bricscad.ApplicationServices
 
         Friend Sub New(doc As Document)
             mDocument = doc
-            doc.LockCount += 1
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            If mDocument IsNot Nothing Then
-                mDocument.LockCount -= 1
-                mDocument = Nothing
-            End If
+            mDocument = Nothing
         End Sub
     End Class
 

@@ -10,8 +10,8 @@ Namespace Teigha.Colors
         ByAci = 195
     End Enum
 
-    ''' <summary>An immutable entity/layer colour: ByLayer (index 256), ByBlock (index 0), an ACI
-    ''' index 1..255, or a true RGB colour.</summary>
+    ''' <summary>An immutable entity/layer colour: ByLayer (index 256), ByBlock (index 0) or an ACI
+    ''' index 1..255.</summary>
     Public Class Color
         Private ReadOnly mMethod As ColorMethod
         Private ReadOnly mIndex As Short
@@ -38,18 +38,7 @@ Namespace Teigha.Colors
             Return New Color(ColorMethod.ByAci, colorIndex, AciToRgb(colorIndex))
         End Function
 
-        ''' <summary>A true colour; its ColorIndex is the nearest ACI colour.</summary>
-        Public Shared Function FromRgb(red As Byte, green As Byte, blue As Byte) As Color
-            Return New Color(ColorMethod.ByColor, NearestAci(red, green, blue), System.Drawing.Color.FromArgb(red, green, blue))
-        End Function
-
-        Public ReadOnly Property ColorMethod As ColorMethod
-            Get
-                Return mMethod
-            End Get
-        End Property
-
-        ''' <summary>256 for ByLayer, 0 for ByBlock, else the (nearest) ACI index 1..255.</summary>
+        ''' <summary>256 for ByLayer, 0 for ByBlock, else the ACI index 1..255.</summary>
         Public ReadOnly Property ColorIndex As Short
             Get
                 Return mIndex
@@ -75,15 +64,6 @@ Namespace Teigha.Colors
                 Return mRgb
             End Get
         End Property
-
-        Public Overrides Function ToString() As String
-            Select Case mMethod
-                Case ColorMethod.ByLayer : Return "BYLAYER"
-                Case ColorMethod.ByBlock : Return "BYBLOCK"
-                Case ColorMethod.ByAci : Return mIndex.ToString()
-                Case Else : Return mRgb.R & "," & mRgb.G & "," & mRgb.B
-            End Select
-        End Function
 
         ''' <summary>The RGB value of ACI index 1..255: 1-9 the standard colours, 10-249 24 hues of
         ''' 15° with 5 brightness levels each in full and half saturation, 250-255 greys.</summary>
@@ -124,21 +104,6 @@ Namespace Teigha.Colors
                 Case Else
                     Throw New ArgumentOutOfRangeException(NameOf(index))
             End Select
-        End Function
-
-        Private Shared Function NearestAci(red As Byte, green As Byte, blue As Byte) As Short
-            Dim best As Short = 7
-            Dim bestDist As Integer = Integer.MaxValue
-            For i As Short = 1 To 255
-                Dim c As System.Drawing.Color = AciToRgb(i)
-                Dim dr As Integer = CInt(c.R) - red, dg As Integer = CInt(c.G) - green, db As Integer = CInt(c.B) - blue
-                Dim d As Integer = dr * dr + dg * dg + db * db
-                If d < bestDist Then
-                    bestDist = d
-                    best = i
-                End If
-            Next
-            Return best
         End Function
     End Class
 

@@ -529,10 +529,6 @@ Namespace Teigha.DatabaseServices
             Return mPoints(index)
         End Function
 
-        Public Function GetPoint3dAt(index As Integer) As Point3d
-            Return DbGeom.To3d(mPoints(index), mElevation)
-        End Function
-
         Public Function GetBulgeAt(index As Integer) As Double
             Return mBulges(index)
         End Function
@@ -1178,12 +1174,6 @@ Namespace Teigha.DatabaseServices
         Friend Sub New(owner As BlockReference)
             mOwner = owner
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mIds.Where(Function(i) Not i.IsErased).Count()
-            End Get
-        End Property
 
         ''' <summary>The block reference must be in a drawing; the attribute joins it, owned by the
         ''' reference.</summary>

@@ -174,31 +174,13 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        Public ReadOnly Property Database As Database
-            Get
-                Return If(mTarget Is Nothing, Nothing, mTarget.mDatabase)
-            End Get
-        End Property
-
         ''' <summary>As Transaction.GetObject.</summary>
         Public Function GetObject(mode As OpenMode) As DBObject
             Return Transaction.Open(Me, False)
         End Function
 
-        Public Shared Operator =(a As ObjectId, b As ObjectId) As Boolean
-            Return a.mTarget Is b.mTarget
-        End Operator
-
-        Public Shared Operator <>(a As ObjectId, b As ObjectId) As Boolean
-            Return a.mTarget IsNot b.mTarget
-        End Operator
-
         Public Overrides Function Equals(obj As Object) As Boolean
             Return TypeOf obj Is ObjectId AndAlso DirectCast(obj, ObjectId).mTarget Is mTarget
-        End Function
-
-        Public Overrides Function GetHashCode() As Integer
-            Return If(mTarget Is Nothing, 0, System.Runtime.CompilerServices.RuntimeHelpers.GetHashCode(mTarget))
         End Function
 
         ''' <summary>The handle in parentheses, e.g. "(1A)".</summary>
@@ -262,18 +244,6 @@ Namespace Teigha.DatabaseServices
         Public Shared Operator <>(a As Extents3d, b As Extents3d) As Boolean
             Return Not a = b
         End Operator
-
-        Public Overrides Function Equals(obj As Object) As Boolean
-            Return TypeOf obj Is Extents3d AndAlso DirectCast(obj, Extents3d) = Me
-        End Function
-
-        Public Overrides Function GetHashCode() As Integer
-            Return If(mHasPoints, mMin.X.GetHashCode() Xor mMax.Y.GetHashCode(), 0)
-        End Function
-
-        Public Overrides Function ToString() As String
-            Return If(mHasPoints, "(" & mMin.ToString() & "," & mMax.ToString() & ")", "(empty)")
-        End Function
     End Structure
 
     Public Structure Extents2d
@@ -581,12 +551,6 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property IsAProxy As Boolean
             Get
                 Return False
-            End Get
-        End Property
-
-        Public ReadOnly Property IsErased As Boolean
-            Get
-                Return mErased
             End Get
         End Property
 

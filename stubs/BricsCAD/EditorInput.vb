@@ -135,10 +135,6 @@ Namespace Bricscad.EditorInput
         Public Sub Regen()
         End Sub
 
-        Public Function SelectAll() As PromptSelectionResult
-            Return SelectAll(Nothing)
-        End Function
-
         ''' <summary>
         ''' Every entity of model space and the layouts (the layout need not be current) that meets all
         ''' conditions of the filter. Values may hold * and ? wildcards and comma-separated alternatives,

@@ -33,12 +33,6 @@ Namespace Teigha.Geometry
             End Get
         End Property
 
-        Public Shared ReadOnly Property Origin As Point2d
-            Get
-                Return New Point2d(0, 0)
-            End Get
-        End Property
-
         Public Function DistanceTo(point As Point2d) As Double
             Return GetVectorTo(point).Length
         End Function
@@ -51,10 +45,6 @@ Namespace Teigha.Geometry
             Return New Point2d(mX + vector.X, mY + vector.Y)
         End Function
 
-        Public Function Subtract(vector As Vector2d) As Point2d
-            Return New Point2d(mX - vector.X, mY - vector.Y)
-        End Function
-
         ''' <summary>The point transformed in the XY plane (z = 0, the resulting z is dropped).</summary>
         Public Function TransformBy(transform As Matrix3d) As Point2d
             Dim p As Point3d = New Point3d(mX, mY, 0).TransformBy(transform)
@@ -63,10 +53,6 @@ Namespace Teigha.Geometry
 
         Public Shared Operator +(point As Point2d, vector As Vector2d) As Point2d
             Return point.Add(vector)
-        End Operator
-
-        Public Shared Operator -(point As Point2d, vector As Vector2d) As Point2d
-            Return point.Subtract(vector)
         End Operator
 
         Public Shared Operator -(a As Point2d, b As Point2d) As Vector2d
@@ -80,14 +66,6 @@ Namespace Teigha.Geometry
         Public Shared Operator <>(a As Point2d, b As Point2d) As Boolean
             Return Not a = b
         End Operator
-
-        Public Overrides Function ToString() As String
-            Return "(" & FormatNumber2(mX) & "," & FormatNumber2(mY) & ")"
-        End Function
-
-        Friend Shared Function FormatNumber2(value As Double) As String
-            Return value.ToString(System.Globalization.CultureInfo.InvariantCulture)
-        End Function
     End Structure
 
     Public Structure Point3d
@@ -137,10 +115,6 @@ Namespace Teigha.Geometry
             Return New Point3d(mX + vector.X, mY + vector.Y, mZ + vector.Z)
         End Function
 
-        Public Function Subtract(vector As Vector3d) As Point3d
-            Return New Point3d(mX - vector.X, mY - vector.Y, mZ - vector.Z)
-        End Function
-
         Public Function TransformBy(transform As Matrix3d) As Point3d
             Return New Point3d(
                 transform(0, 0) * mX + transform(0, 1) * mY + transform(0, 2) * mZ + transform(0, 3),
@@ -159,14 +133,6 @@ Namespace Teigha.Geometry
             Return point.Add(vector)
         End Operator
 
-        Public Shared Operator -(point As Point3d, vector As Vector3d) As Point3d
-            Return point.Subtract(vector)
-        End Operator
-
-        Public Shared Operator -(a As Point3d, b As Point3d) As Vector3d
-            Return b.GetVectorTo(a)
-        End Operator
-
         Public Shared Operator =(a As Point3d, b As Point3d) As Boolean
             Return a.X = b.X AndAlso a.Y = b.Y AndAlso a.Z = b.Z
         End Operator
@@ -174,10 +140,6 @@ Namespace Teigha.Geometry
         Public Shared Operator <>(a As Point3d, b As Point3d) As Boolean
             Return Not a = b
         End Operator
-
-        Public Overrides Function ToString() As String
-            Return "(" & Point2d.FormatNumber2(mX) & "," & Point2d.FormatNumber2(mY) & "," & Point2d.FormatNumber2(mZ) & ")"
-        End Function
     End Structure
 
     Public Structure Vector2d
@@ -207,12 +169,6 @@ Namespace Teigha.Geometry
             End Get
         End Property
 
-        Public Shared ReadOnly Property YAxis As Vector2d
-            Get
-                Return New Vector2d(0, 1)
-            End Get
-        End Property
-
         Public ReadOnly Property Length As Double
             Get
                 Return System.Math.Sqrt(mX * mX + mY * mY)
@@ -235,17 +191,8 @@ Namespace Teigha.Geometry
             Return New Vector2d(mX / len, mY / len)
         End Function
 
-        Public Function Negate() As Vector2d
-            Return New Vector2d(-mX, -mY)
-        End Function
-
         Public Function DotProduct(vector As Vector2d) As Double
             Return mX * vector.X + mY * vector.Y
-        End Function
-
-        ''' <summary>The unsigned angle between the two vectors, in [0, π].</summary>
-        Public Function GetAngleTo(vector As Vector2d) As Double
-            Return System.Math.Abs(System.Math.Atan2(mX * vector.Y - mY * vector.X, DotProduct(vector)))
         End Function
 
         ''' <summary>The vector transformed in the XY plane (translation has no effect).</summary>
@@ -254,37 +201,9 @@ Namespace Teigha.Geometry
             Return New Vector2d(v.X, v.Y)
         End Function
 
-        Public Shared Operator +(a As Vector2d, b As Vector2d) As Vector2d
-            Return New Vector2d(a.X + b.X, a.Y + b.Y)
-        End Operator
-
-        Public Shared Operator -(a As Vector2d, b As Vector2d) As Vector2d
-            Return New Vector2d(a.X - b.X, a.Y - b.Y)
-        End Operator
-
-        Public Shared Operator -(vector As Vector2d) As Vector2d
-            Return vector.Negate()
-        End Operator
-
         Public Shared Operator *(vector As Vector2d, factor As Double) As Vector2d
             Return New Vector2d(vector.X * factor, vector.Y * factor)
         End Operator
-
-        Public Shared Operator *(factor As Double, vector As Vector2d) As Vector2d
-            Return vector * factor
-        End Operator
-
-        Public Shared Operator =(a As Vector2d, b As Vector2d) As Boolean
-            Return a.X = b.X AndAlso a.Y = b.Y
-        End Operator
-
-        Public Shared Operator <>(a As Vector2d, b As Vector2d) As Boolean
-            Return Not a = b
-        End Operator
-
-        Public Overrides Function ToString() As String
-            Return "(" & Point2d.FormatNumber2(mX) & "," & Point2d.FormatNumber2(mY) & ")"
-        End Function
     End Structure
 
     Public Structure Vector3d
@@ -361,20 +280,6 @@ Namespace Teigha.Geometry
                                 mX * vector.Y - mY * vector.X)
         End Function
 
-        ''' <summary>The unsigned angle between the two vectors, in [0, π].</summary>
-        Public Function GetAngleTo(vector As Vector3d) As Double
-            Return System.Math.Atan2(CrossProduct(vector).Length, DotProduct(vector))
-        End Function
-
-        ''' <summary>The angle from this vector to the other, counter-clockwise seen from the tip of
-        ''' referenceVector, in [0, 2π).</summary>
-        Public Function GetAngleTo(vector As Vector3d, referenceVector As Vector3d) As Double
-            Dim a As Double = GetAngleTo(vector)
-            If CrossProduct(vector).DotProduct(referenceVector) < 0 Then a = 2 * System.Math.PI - a
-            If a >= 2 * System.Math.PI Then a = 0
-            Return a
-        End Function
-
         ''' <summary>The vector transformed (only the linear part of the matrix applies).</summary>
         Public Function TransformBy(transform As Matrix3d) As Vector3d
             Return New Vector3d(
@@ -387,20 +292,8 @@ Namespace Teigha.Geometry
             Return New Vector3d(a.X + b.X, a.Y + b.Y, a.Z + b.Z)
         End Operator
 
-        Public Shared Operator -(a As Vector3d, b As Vector3d) As Vector3d
-            Return New Vector3d(a.X - b.X, a.Y - b.Y, a.Z - b.Z)
-        End Operator
-
-        Public Shared Operator -(vector As Vector3d) As Vector3d
-            Return vector.Negate()
-        End Operator
-
         Public Shared Operator *(vector As Vector3d, factor As Double) As Vector3d
             Return New Vector3d(vector.X * factor, vector.Y * factor, vector.Z * factor)
-        End Operator
-
-        Public Shared Operator *(factor As Double, vector As Vector3d) As Vector3d
-            Return vector * factor
         End Operator
 
         Public Shared Operator =(a As Vector3d, b As Vector3d) As Boolean
@@ -410,10 +303,6 @@ Namespace Teigha.Geometry
         Public Shared Operator <>(a As Vector3d, b As Vector3d) As Boolean
             Return Not a = b
         End Operator
-
-        Public Overrides Function ToString() As String
-            Return "(" & Point2d.FormatNumber2(mX) & "," & Point2d.FormatNumber2(mY) & "," & Point2d.FormatNumber2(mZ) & ")"
-        End Function
     End Structure
 
     ''' <summary>An affine 4x4 transform acting on column vectors: p' = M * (x, y, z, 1).
@@ -454,54 +343,6 @@ Namespace Teigha.Geometry
             e(11) = vector.Z
             Return New Matrix3d(e)
         End Function
-
-        ''' <summary>Rotation by angle (radians, counter-clockwise seen from the tip of axis) about
-        ''' the line through center along axis.</summary>
-        Public Shared Function Rotation(angle As Double, axis As Vector3d, center As Point3d) As Matrix3d
-            Dim k As Vector3d = axis.GetNormal()
-            If k.Length = 0 Then Throw New ArgumentException("The rotation axis is a zero vector.", NameOf(axis))
-            Dim c As Double = System.Math.Cos(angle)
-            Dim s As Double = System.Math.Sin(angle)
-            Dim t As Double = 1 - c
-            Dim e As Double() = IdentityElements()
-            e(0) = t * k.X * k.X + c : e(1) = t * k.X * k.Y - s * k.Z : e(2) = t * k.X * k.Z + s * k.Y
-            e(4) = t * k.X * k.Y + s * k.Z : e(5) = t * k.Y * k.Y + c : e(6) = t * k.Y * k.Z - s * k.X
-            e(8) = t * k.X * k.Z - s * k.Y : e(9) = t * k.Y * k.Z + s * k.X : e(10) = t * k.Z * k.Z + c
-            Return WithFixedPoint(e, center)
-        End Function
-
-        ''' <summary>Uniform scaling by factor about center.</summary>
-        Public Shared Function Scaling(scaleAll As Double, center As Point3d) As Matrix3d
-            Dim e As Double() = IdentityElements()
-            e(0) = scaleAll
-            e(5) = scaleAll
-            e(10) = scaleAll
-            Return WithFixedPoint(e, center)
-        End Function
-
-        ' Sets the translation so that center stays where it is: t = center - L * center.
-        Private Shared Function WithFixedPoint(e As Double(), center As Point3d) As Matrix3d
-            Dim c As Double() = {center.X, center.Y, center.Z}
-            For r As Integer = 0 To 2
-                e(r * 4 + 3) = c(r) - (e(r * 4) * c(0) + e(r * 4 + 1) * c(1) + e(r * 4 + 2) * c(2))
-            Next
-            Return New Matrix3d(e)
-        End Function
-
-        ''' <summary>Composition: (a * b) applies b first, then a.</summary>
-        Public Shared Operator *(a As Matrix3d, b As Matrix3d) As Matrix3d
-            Dim e(15) As Double
-            For r As Integer = 0 To 3
-                For c As Integer = 0 To 3
-                    Dim sum As Double = 0
-                    For k As Integer = 0 To 3
-                        sum += a(r, k) * b(k, c)
-                    Next
-                    e(r * 4 + c) = sum
-                Next
-            Next
-            Return New Matrix3d(e)
-        End Operator
 
         ''' <summary>The inverse transform (Gauss-Jordan elimination with partial pivoting);
         ''' throws for a singular matrix.</summary>
@@ -549,18 +390,6 @@ Namespace Teigha.Geometry
             Next
             Return New Matrix3d(e)
         End Function
-
-        Public Overrides Function ToString() As String
-            Dim rows(3) As String
-            For r As Integer = 0 To 3
-                Dim cells(3) As String
-                For c As Integer = 0 To 3
-                    cells(c) = Point2d.FormatNumber2(Me(r, c))
-                Next
-                rows(r) = "(" & String.Join(",", cells) & ")"
-            Next
-            Return "(" & String.Join(",", rows) & ")"
-        End Function
     End Structure
 
     ''' <summary>A plane through a point with a normal. Its own 2d axes (used by
@@ -586,12 +415,6 @@ Namespace Teigha.Geometry
         Public ReadOnly Property PointOnPlane As Point3d
             Get
                 Return mOrigin
-            End Get
-        End Property
-
-        Public ReadOnly Property Normal As Vector3d
-            Get
-                Return mNormal
             End Get
         End Property
 
@@ -640,10 +463,6 @@ Namespace Teigha.Geometry
                 Return mZ
             End Get
         End Property
-
-        Public Overrides Function ToString() As String
-            Return "(" & Point2d.FormatNumber2(mX) & "," & Point2d.FormatNumber2(mY) & "," & Point2d.FormatNumber2(mZ) & ")"
-        End Function
     End Structure
 
     Public Structure CoordinateSystem3d

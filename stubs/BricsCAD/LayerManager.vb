@@ -46,12 +46,6 @@ Namespace Teigha.LayerManager
             mItems.Add(value)
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mItems.Count
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return mItems.GetEnumerator()
         End Function

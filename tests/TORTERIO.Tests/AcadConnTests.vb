@@ -148,7 +148,7 @@ Public Class AcadConnTests
         Using TrAct As Transaction = Host.Doc.TransactionManager.StartTransaction()
             Dim Outline As List(Of Point2d) = Assert.Single(cHatchOutline.GetHatchOutlinesList(TrAct, TheHatch, 40))
             Assert.Equal(10, Outline.Count)
-            Assert.Equal(0.0, Outline(0).DistanceTo(Point2d.Origin))
+            Assert.Equal(0.0, Outline(0).DistanceTo(New Point2d(0, 0)))
             Assert.Equal(5, Outline.Where(Function(p) p.DistanceTo(New Point2d(50, 50)) < 15).Count())
         End Using
     End Sub

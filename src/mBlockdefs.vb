@@ -34,158 +34,164 @@ Module mBlockdefs
             Dim blockExtents As New Teigha.DatabaseServices.Extents3d
             For Each TblBlockItemID As Teigha.DatabaseServices.ObjectId In Block
                 ' The item is opened for write because it is shifted by the origin offset now and
-                ' shifted back by the inverse at the end of this iteration. Every path through the
-                ' loop body must reach that inverse, or the entity stays displaced in the drawing.
+                ' shifted back by the inverse at the end of this iteration. The shift back runs in
+                ' a Finally, so an error in the loop body does not leave the entity displaced.
                 Dim TblBlockItem As Teigha.DatabaseServices.DBObject = TrAct.GetObject(TblBlockItemID, Teigha.DatabaseServices.OpenMode.ForWrite)
                 If TypeOf TblBlockItem Is Teigha.DatabaseServices.Entity Then
                     'Element 0 Verschieben
                     CType(TblBlockItem, Teigha.DatabaseServices.Entity).TransformBy(TransCiruitBlockSpaceMatrix)
+                    Try
 
-                    ' Elements on layer 0 are processed even when the layer is off or frozen or
-                    ' the element is invisible. All others need an on, thawed layer and a visible
-                    ' element.
-                    Dim layer As Teigha.DatabaseServices.LayerTableRecord = TrAct.GetObject(CType(TblBlockItem, Teigha.DatabaseServices.Entity).LayerId, Teigha.DatabaseServices.OpenMode.ForRead)
-                    'Layer ein, nicht gefroren und Element sichtbar oder 0-Ebene: Element verarbeiten
-                    If Not (layer.IsOff OrElse layer.IsFrozen OrElse Not CType(TblBlockItem, Teigha.DatabaseServices.Entity).Visible) OrElse layer.Name = "0" Then
+                        ' Elements on layer 0 are processed even when the layer is off or frozen or
+                        ' the element is invisible. All others need an on, thawed layer and a visible
+                        ' element.
+                        Dim layer As Teigha.DatabaseServices.LayerTableRecord = TrAct.GetObject(CType(TblBlockItem, Teigha.DatabaseServices.Entity).LayerId, Teigha.DatabaseServices.OpenMode.ForRead)
+                        'Layer ein, nicht gefroren und Element sichtbar oder 0-Ebene: Element verarbeiten
+                        If Not (layer.IsOff OrElse layer.IsFrozen OrElse Not CType(TblBlockItem, Teigha.DatabaseServices.Entity).Visible) OrElse layer.Name = "0" Then
 
-                        'Elemente durchgehen und zur annähernden Boundary hinzufügen
-                        Dim IsBoundaryRelevantElement As Boolean = True
-                        ' This matches the exact runtime type name, not inheritance. An
-                        ' AttributeDefinition, though derived from DBText, reaches only its own
-                        ' case. A subclass of any listed type falls to Case Else, where it is
-                        ' neither converted nor counted in the extents.
-                        Select Case TblBlockItem.GetType.FullName
-                            Case GetType(Teigha.DatabaseServices.Polyline).FullName
+                            'Elemente durchgehen und zur annähernden Boundary hinzufügen
+                            Dim IsBoundaryRelevantElement As Boolean = True
+                            ' This matches the exact runtime type name, not inheritance. An
+                            ' AttributeDefinition, though derived from DBText, reaches only its own
+                            ' case. A subclass of any listed type falls to Case Else, where it is
+                            ' neither converted nor counted in the extents.
+                            Select Case TblBlockItem.GetType.FullName
+                                Case GetType(Teigha.DatabaseServices.Polyline).FullName
 
-                                'Abstandes zwischen Zwei Eckpunkten (minimale Segmentlänge) ermitteln um Kurven zu glätten
-                                Dim PolLine As Teigha.DatabaseServices.Entity = CType(TblBlockItem, Teigha.DatabaseServices.Entity)
-                                ' Tolerance basis is one tenth of the element's 2D extents
-                                ' diagonal. Extents from (0,0) to (30,40) give a diagonal of 50
-                                ' and testseg 5. PolylineOptions then divides by 100, so the value
-                                ' used is 0.05. The translation above does not change the
-                                ' diagonal.
-                                Dim testseg As Double = TORTERIOMath.GetDist2d(PolLine.GeometricExtents.MaxPoint, PolLine.GeometricExtents.MinPoint) / 10
-                                Dim xmlPoly As ISHGPolyLine = PolylineOptions(CType(TblBlockItem, Teigha.DatabaseServices.Curve), Block, TrAct, xmlDoc, testseg)
-                                geoGroup.GraphObjects.Add(xmlPoly, xmlPoly.Name)
-                            Case GetType(Teigha.DatabaseServices.Polyline2d).FullName
-                                'Abstandes zwischen Zwei Eckpunkten (minimale Segmentlänge) ermitteln um Kurven zu glätten
-                                Dim PolLine As Teigha.DatabaseServices.Entity = CType(TblBlockItem, Teigha.DatabaseServices.Entity)
-                                Dim testseg As Double = TORTERIOMath.GetDist2d(PolLine.GeometricExtents.MaxPoint, PolLine.GeometricExtents.MinPoint) / 10
-                                Dim xmlPoly As ISHGPolyLine = PolylineOptions(CType(TblBlockItem, Teigha.DatabaseServices.Curve), Block, TrAct, xmlDoc, testseg)
-                                geoGroup.GraphObjects.Add(xmlPoly, xmlPoly.Name)
-                            Case GetType(Teigha.DatabaseServices.Polyline3d).FullName
-                                'Abstandes zwischen Zwei Eckpunkten (minimale Segmentlänge) ermitteln um Kurven zu glätten
-                                Dim PolLine As Teigha.DatabaseServices.Entity = CType(TblBlockItem, Teigha.DatabaseServices.Entity)
-                                Dim testseg As Double = TORTERIOMath.GetDist2d(PolLine.GeometricExtents.MaxPoint, PolLine.GeometricExtents.MinPoint) / 10
-                                Dim xmlPoly As ISHGPolyLine = PolylineOptions(CType(TblBlockItem, Teigha.DatabaseServices.Curve), Block, TrAct, xmlDoc, testseg)
-                                geoGroup.GraphObjects.Add(xmlPoly, xmlPoly.Name)
-                            Case GetType(Teigha.DatabaseServices.Line).FullName
-                                Dim xmlLine As ISHGLinie = LineOptions(TblBlockItem, Block, TrAct, xmlDoc)
-                                geoGroup.GraphObjects.Add(xmlLine, xmlLine.Name)
+                                    'Abstandes zwischen Zwei Eckpunkten (minimale Segmentlänge) ermitteln um Kurven zu glätten
+                                    Dim PolLine As Teigha.DatabaseServices.Entity = CType(TblBlockItem, Teigha.DatabaseServices.Entity)
+                                    ' Tolerance basis is one tenth of the element's 2D extents
+                                    ' diagonal. Extents from (0,0) to (30,40) give a diagonal of 50
+                                    ' and testseg 5. PolylineOptions then divides by 100, so the value
+                                    ' used is 0.05. The translation above does not change the
+                                    ' diagonal.
+                                    Dim testseg As Double = TORTERIOMath.GetDist2d(PolLine.GeometricExtents.MaxPoint, PolLine.GeometricExtents.MinPoint) / 10
+                                    Dim xmlPoly As ISHGPolyLine = PolylineOptions(CType(TblBlockItem, Teigha.DatabaseServices.Curve), Block, TrAct, xmlDoc, testseg)
+                                    geoGroup.GraphObjects.Add(xmlPoly, xmlPoly.Name)
+                                Case GetType(Teigha.DatabaseServices.Polyline2d).FullName
+                                    'Abstandes zwischen Zwei Eckpunkten (minimale Segmentlänge) ermitteln um Kurven zu glätten
+                                    Dim PolLine As Teigha.DatabaseServices.Entity = CType(TblBlockItem, Teigha.DatabaseServices.Entity)
+                                    Dim testseg As Double = TORTERIOMath.GetDist2d(PolLine.GeometricExtents.MaxPoint, PolLine.GeometricExtents.MinPoint) / 10
+                                    Dim xmlPoly As ISHGPolyLine = PolylineOptions(CType(TblBlockItem, Teigha.DatabaseServices.Curve), Block, TrAct, xmlDoc, testseg)
+                                    geoGroup.GraphObjects.Add(xmlPoly, xmlPoly.Name)
+                                Case GetType(Teigha.DatabaseServices.Polyline3d).FullName
+                                    'Abstandes zwischen Zwei Eckpunkten (minimale Segmentlänge) ermitteln um Kurven zu glätten
+                                    Dim PolLine As Teigha.DatabaseServices.Entity = CType(TblBlockItem, Teigha.DatabaseServices.Entity)
+                                    Dim testseg As Double = TORTERIOMath.GetDist2d(PolLine.GeometricExtents.MaxPoint, PolLine.GeometricExtents.MinPoint) / 10
+                                    Dim xmlPoly As ISHGPolyLine = PolylineOptions(CType(TblBlockItem, Teigha.DatabaseServices.Curve), Block, TrAct, xmlDoc, testseg)
+                                    geoGroup.GraphObjects.Add(xmlPoly, xmlPoly.Name)
+                                Case GetType(Teigha.DatabaseServices.Line).FullName
+                                    Dim xmlLine As ISHGLinie = LineOptions(TblBlockItem, Block, TrAct, xmlDoc)
+                                    geoGroup.GraphObjects.Add(xmlLine, xmlLine.Name)
 
-                            Case GetType(Teigha.DatabaseServices.Circle).FullName
-                                Dim xmlCircle As ISHGCircle = CircleOptions(TblBlockItem, Block, TrAct, xmlDoc)
-                                geoGroup.GraphObjects.Add(xmlCircle, xmlCircle.Name)
+                                Case GetType(Teigha.DatabaseServices.Circle).FullName
+                                    Dim xmlCircle As ISHGCircle = CircleOptions(TblBlockItem, Block, TrAct, xmlDoc)
+                                    geoGroup.GraphObjects.Add(xmlCircle, xmlCircle.Name)
 
-                            Case GetType(Teigha.DatabaseServices.Arc).FullName
-                                Dim xmlArc As ISHGArc = ArcOptions(TblBlockItem, Block, TrAct, xmlDoc)
-                                geoGroup.GraphObjects.Add(xmlArc, xmlArc.Name)
+                                Case GetType(Teigha.DatabaseServices.Arc).FullName
+                                    Dim xmlArc As ISHGArc = ArcOptions(TblBlockItem, Block, TrAct, xmlDoc)
+                                    geoGroup.GraphObjects.Add(xmlArc, xmlArc.Name)
 
-                            Case GetType(Teigha.DatabaseServices.RasterImage).FullName
-                                Dim xmlIcon As ISHGIcon = ImageOptions(TblBlockItem, Block, TrAct, xmlDoc)
-                                geoGroup.GraphObjects.Add(xmlIcon, xmlIcon.Name)
+                                Case GetType(Teigha.DatabaseServices.RasterImage).FullName
+                                    Dim xmlIcon As ISHGIcon = ImageOptions(TblBlockItem, Block, TrAct, xmlDoc)
+                                    geoGroup.GraphObjects.Add(xmlIcon, xmlIcon.Name)
 
-                            Case GetType(Teigha.DatabaseServices.Hatch).FullName
-                                Dim xmlHatch As ISHGHatch = HatchOptions(TblBlockItem, Block, TrAct, xmlDoc, segsize)
-                                geoGroup.GraphObjects.Add(xmlHatch, xmlHatch.Name)
+                                Case GetType(Teigha.DatabaseServices.Hatch).FullName
+                                    Dim xmlHatch As ISHGHatch = HatchOptions(TblBlockItem, Block, TrAct, xmlDoc, segsize)
+                                    geoGroup.GraphObjects.Add(xmlHatch, xmlHatch.Name)
 
-                            Case GetType(Teigha.DatabaseServices.Ellipse).FullName
-                                Dim Ellipse As Teigha.DatabaseServices.Ellipse = CType(TblBlockItem, Teigha.DatabaseServices.Ellipse)
-                                ' A closed ellipse has identical start and end points and is
-                                ' exported as a full ellipse. Anything else is exported as an
-                                ' elliptical arc.
-                                If IsEllipsenBogen(Ellipse) Then
-                                    Dim xmlEllipseArc As ISHGEllipticalArc = EllipticalArcOptions(TblBlockItem, Block, TrAct, xmlDoc)
-                                    geoGroup.GraphObjects.Add(xmlEllipseArc, xmlEllipseArc.Name)
-                                Else
-                                    Dim xmlEllipse As ISHGEllipse = EllipseOptions(TblBlockItem, Block, TrAct, xmlDoc)
-                                    geoGroup.GraphObjects.Add(xmlEllipse, xmlEllipse.Name)
-                                End If
-
-                            ' Nothing is converted here, but IsBoundaryRelevantElement stays True.
-                            ' The nested reference's extents therefore still enlarge the block
-                            ' extents.
-                            Case GetType(Teigha.DatabaseServices.BlockReference).FullName
-                                'BlockReference nicht verarbeiten , da dieser über Attributreference in einem Block referenziert wird 
-                                'und zu einer Endlosschleifen führt
-
-                            Case GetType(Teigha.DatabaseServices.Solid).FullName
-                                ' A Solid goes through the hatch path and becomes a single filled
-                                ' four-point outline.
-                                Dim xmlHatch As ISHGHatch = HatchOptions(TblBlockItem, Block, TrAct, xmlDoc, segsize)
-                                geoGroup.GraphObjects.Add(xmlHatch, xmlHatch.Name)
-
-                            Case GetType(Teigha.DatabaseServices.MText).FullName
-                                IsBoundaryRelevantElement = True
-
-                                'MText wird explodiert und dann nur als Text dargestellt 
-                                Dim MText As Teigha.DatabaseServices.MText = TblBlockItem
-                                Dim explodedMText As New Teigha.DatabaseServices.DBObjectCollection
-                                ' Only the DBText pieces of the explosion are converted below.
-                                ' Other pieces and MText formatting beyond what the pieces carry
-                                ' are dropped.
-                                MText.Explode(explodedMText)
-
-                                'Alle DBText-Objekte aus dem Ergebnis des Explodierens holen.
-                                'Alle anderen Elemente werden hier übergangen. 
-                                For Each DBO As Teigha.DatabaseServices.Entity In explodedMText
-                                    If TypeOf DBO Is Teigha.DatabaseServices.DBText Then
-                                        ' The exploded fragments are not added to the drawing. The
-                                        ' drawing database is therefore taken from the MText and
-                                        ' passed in, rather than read from the fragment.
-                                        Dim TORTERIOText As ISHGSingleText = DBTextOptions(MText.Database, DBO, Block, TrAct, xmlDoc)
-                                        If TORTERIOText IsNot Nothing Then
-                                            geoGroup.GraphObjects.Add(TORTERIOText, TORTERIOText.Name)
-                                        End If
+                                Case GetType(Teigha.DatabaseServices.Ellipse).FullName
+                                    Dim Ellipse As Teigha.DatabaseServices.Ellipse = CType(TblBlockItem, Teigha.DatabaseServices.Ellipse)
+                                    ' A closed ellipse has identical start and end points and is
+                                    ' exported as a full ellipse. Anything else is exported as an
+                                    ' elliptical arc.
+                                    If IsEllipsenBogen(Ellipse) Then
+                                        Dim xmlEllipseArc As ISHGEllipticalArc = EllipticalArcOptions(TblBlockItem, Block, TrAct, xmlDoc)
+                                        geoGroup.GraphObjects.Add(xmlEllipseArc, xmlEllipseArc.Name)
+                                    Else
+                                        Dim xmlEllipse As ISHGEllipse = EllipseOptions(TblBlockItem, Block, TrAct, xmlDoc)
+                                        geoGroup.GraphObjects.Add(xmlEllipse, xmlEllipse.Name)
                                     End If
-                                Next DBO
 
-                            Case GetType(Teigha.DatabaseServices.DBText).FullName
-                                Dim TORTERIOText As ISHGSingleText = DBTextOptions(TblBlockItem.Database, TblBlockItem, Block, TrAct, xmlDoc)
-                                If TORTERIOText IsNot Nothing Then
-                                    geoGroup.GraphObjects.Add(TORTERIOText, TORTERIOText.Name)
-                                End If
-
-                            Case GetType(Teigha.DatabaseServices.AttributeDefinition).FullName
-                                Dim TORTERIOAttribute As ISHGAttribute = AttributeOptions(TblBlockItem, Block, TrAct, xmlDoc)
-
-                                If TORTERIOAttribute IsNot Nothing Then
-                                    geoGroup.GraphObjects.Add(TORTERIOAttribute, TORTERIOAttribute.Name)
-                                End If
-
-                            Case GetType(Teigha.DatabaseServices.AttributeReference).FullName
-                                ' Attribute references are neither converted nor counted in the
+                                ' Nothing is converted here, but IsBoundaryRelevantElement stays True.
+                                ' The nested reference's extents therefore still enlarge the block
                                 ' extents.
-                                IsBoundaryRelevantElement = False
+                                Case GetType(Teigha.DatabaseServices.BlockReference).FullName
+                                    'BlockReference nicht verarbeiten , da dieser über Attributreference in einem Block referenziert wird 
+                                    'und zu einer Endlosschleifen führt
 
-                            Case Else
-                                IsBoundaryRelevantElement = False
-                        End Select
+                                Case GetType(Teigha.DatabaseServices.Solid).FullName
+                                    ' A Solid goes through the hatch path and becomes a single filled
+                                    ' four-point outline.
+                                    Dim xmlHatch As ISHGHatch = HatchOptions(TblBlockItem, Block, TrAct, xmlDoc, segsize)
+                                    geoGroup.GraphObjects.Add(xmlHatch, xmlHatch.Name)
+
+                                Case GetType(Teigha.DatabaseServices.MText).FullName
+                                    IsBoundaryRelevantElement = True
+
+                                    'MText wird explodiert und dann nur als Text dargestellt 
+                                    Dim MText As Teigha.DatabaseServices.MText = TblBlockItem
+                                    Dim explodedMText As New Teigha.DatabaseServices.DBObjectCollection
+                                    ' Only the DBText pieces of the explosion are converted below.
+                                    ' Other pieces and MText formatting beyond what the pieces carry
+                                    ' are dropped.
+                                    MText.Explode(explodedMText)
+
+                                    'Alle DBText-Objekte aus dem Ergebnis des Explodierens holen.
+                                    'Alle anderen Elemente werden hier übergangen. 
+                                    For Each DBO As Teigha.DatabaseServices.Entity In explodedMText
+                                        If TypeOf DBO Is Teigha.DatabaseServices.DBText Then
+                                            ' The exploded fragments are not added to the drawing. The
+                                            ' drawing database is therefore taken from the MText and
+                                            ' passed in, rather than read from the fragment.
+                                            Dim TORTERIOText As ISHGSingleText = DBTextOptions(MText.Database, DBO, Block, TrAct, xmlDoc)
+                                            If TORTERIOText IsNot Nothing Then
+                                                geoGroup.GraphObjects.Add(TORTERIOText, TORTERIOText.Name)
+                                            End If
+                                        End If
+                                        ' The fragments belong to no drawing, so each is disposed
+                                        ' once it is converted.
+                                        DBO.Dispose()
+                                    Next DBO
+
+                                Case GetType(Teigha.DatabaseServices.DBText).FullName
+                                    Dim TORTERIOText As ISHGSingleText = DBTextOptions(TblBlockItem.Database, TblBlockItem, Block, TrAct, xmlDoc)
+                                    If TORTERIOText IsNot Nothing Then
+                                        geoGroup.GraphObjects.Add(TORTERIOText, TORTERIOText.Name)
+                                    End If
+
+                                Case GetType(Teigha.DatabaseServices.AttributeDefinition).FullName
+                                    Dim TORTERIOAttribute As ISHGAttribute = AttributeOptions(TblBlockItem, Block, TrAct, xmlDoc)
+
+                                    If TORTERIOAttribute IsNot Nothing Then
+                                        geoGroup.GraphObjects.Add(TORTERIOAttribute, TORTERIOAttribute.Name)
+                                    End If
+
+                                Case GetType(Teigha.DatabaseServices.AttributeReference).FullName
+                                    ' Attribute references are neither converted nor counted in the
+                                    ' extents.
+                                    IsBoundaryRelevantElement = False
+
+                                Case Else
+                                    IsBoundaryRelevantElement = False
+                            End Select
 
 
-                        'Erkannte Elemente am Bbox Boundary
-                        If IsBoundaryRelevantElement Then
-                            ' GeometricExtents can throw for elements without drawable geometry.
-                            ' Such an element is then simply left out of the block extents.
-                            Try
-                                'Anhand der Elementgrenzen wird Boundary-Rahmen erzeugt
-                                blockExtents.AddExtents(CType(TblBlockItem, Teigha.DatabaseServices.Entity).GeometricExtents)
-                            Catch em As Exception
-                            End Try
+                            'Erkannte Elemente am Bbox Boundary
+                            If IsBoundaryRelevantElement Then
+                                ' GeometricExtents can throw for elements without drawable geometry.
+                                ' Such an element is then simply left out of the block extents.
+                                Try
+                                    'Anhand der Elementgrenzen wird Boundary-Rahmen erzeugt
+                                    blockExtents.AddExtents(CType(TblBlockItem, Teigha.DatabaseServices.Entity).GeometricExtents)
+                                Catch em As Exception
+                                End Try
+                            End If
                         End If
-                    End If
-                    'Element 0 zurückversetzen
-                    CType(TblBlockItem, Teigha.DatabaseServices.Entity).TransformBy(TransCiruitBlockSpaceMatrix.Inverse)
+                    Finally
+                        'Element 0 zurückversetzen
+                        CType(TblBlockItem, Teigha.DatabaseServices.Entity).TransformBy(TransCiruitBlockSpaceMatrix.Inverse)
+                    End Try
                 End If
             Next
 
@@ -551,9 +557,10 @@ Module mBlockdefs
             Dim EllipseRotation As Double = TORTERIO2DEngine.Math.Math.RadToDegree(TORTERIOMath.AngleFromXAxis(New Point2d(0, 0), New Point2d(MajorAxis.X, MajorAxis.Y)))
             Dim TORTERIOStartAngle As Double = TORTERIO2DEngine.Math.Math.RadToDegree(Ellipse.StartAngle)
             Dim TORTERIOEndAngle As Double = TORTERIO2DEngine.Math.Math.RadToDegree(Ellipse.EndAngle)
-            ' The angles are ellipse parameters measured from the major axis. Start 30 and end 120
-            ' give a total of 90.
-            Dim TORTERIOTotalAngle As Double = System.Math.Abs(TORTERIOEndAngle - TORTERIOStartAngle)
+            ' The angles are ellipse parameters measured from the major axis, and the arc runs
+            ' counter-clockwise from start to end. Start 30 and end 120 give a total of 90; start
+            ' 300 and end 60 pass parameter zero and give 120.
+            Dim TORTERIOTotalAngle As Double = (TORTERIOEndAngle - TORTERIOStartAngle + 360) Mod 360
             Dim GraphObjectId As String = Guid.NewGuid.ToString
 
             Dim SegmentStartPoint As TORTERIOPoint = Point3dToTORTERIOPoint(CType(Ellipse, Teigha.DatabaseServices.Curve).StartPoint)
@@ -714,10 +721,9 @@ Module mBlockdefs
                 If xmlText.WidthFactor = 1 Then
                     xmlText.WidthFactor = 0
                 End If
-                ' Mirroring in X maps to UpsideDown and mirroring in Y maps to Backwards, matching
-                ' the CAD flags one to one.
-                xmlText.UpsideDown = DBText.IsMirroredInX
-                xmlText.Backwards = DBText.IsMirroredInY
+                ' Mirroring in X reads backwards and mirroring in Y upside down.
+                xmlText.UpsideDown = DBText.IsMirroredInY
+                xmlText.Backwards = DBText.IsMirroredInX
                 xmlText.Rotation = TORTERIO2DEngine.Math.Math.RadToDegree(DBText.Rotation)
                 xmlText.Color = ElementColor
                 xmlText.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
@@ -778,8 +784,8 @@ Module mBlockdefs
             If xmlAttribut.WidthFactor = 1 Then
                 xmlAttribut.WidthFactor = 0
             End If
-            xmlAttribut.UpsideDown = DirectCast(attdef, DBText).IsMirroredInX
-            xmlAttribut.Backwards = DirectCast(attdef, DBText).IsMirroredInY
+            xmlAttribut.UpsideDown = DirectCast(attdef, DBText).IsMirroredInY
+            xmlAttribut.Backwards = DirectCast(attdef, DBText).IsMirroredInX
             xmlAttribut.Rotation = TORTERIO2DEngine.Math.Math.RadToDegree(DirectCast(attdef, DBText).Rotation)
             xmlAttribut.Color = ElementColor
             xmlAttribut.Invisible = attdef.Invisible

@@ -289,7 +289,7 @@ Public Class DrareLin
                                                             End If
                                                         Else
                                                             Dim ext As New Teigha.DatabaseServices.Extents3d
-                                                            If Not GetLayoutExtents(AcadDoc, exportLayout.Layoutname, ext) Then
+                                                            If GetLayoutExtents(AcadDoc, exportLayout.Layoutname, ext) Then
                                                                 MoveVector = New Teigha.Geometry.Vector3d(-ext.MinPoint.X, -ext.MinPoint.Y, 0)
                                                                 If MoveVector.Length > 50 Then
                                                                     TORTERIOMessaging.MessageAdd("Layout-Geometrie liegt nicht auf Basis 0,0,0 (mehr als 50mm verschoben)" & vbCrLf & _
@@ -1284,8 +1284,8 @@ Public Class DrareLin
                         GAtt.WidthFactor = TmpBlkAttRef.WidthFactor
                         ' A width factor of exactly 1 is stored as 0.
                         If GAtt.WidthFactor = 1 Then GAtt.WidthFactor = 0
-                        GAtt.UpsideDown = TmpBlkAttRef.IsMirroredInX
-                        GAtt.Backwards = TmpBlkAttRef.IsMirroredInY
+                        GAtt.UpsideDown = TmpBlkAttRef.IsMirroredInY
+                        GAtt.Backwards = TmpBlkAttRef.IsMirroredInX
                         GAtt.Rotation = TORTERIO2DEngine.Math.Math.RadToDegree(TmpBlkAttRef.Rotation)
 
                         GAtt.Color = TmpColor
@@ -1427,7 +1427,7 @@ Public Class DrareLin
             dRow2Att(TORTERIOTheme.ThemeFieldCols.Type) = Fieldtype
             dRow2Att(TORTERIOTheme.ThemeFieldCols.TypeInt) = Fieldtype
             dRow2Att(TORTERIOTheme.ThemeFieldCols.CreateUser) = "RKV"
-            dRow2Att(TORTERIOTheme.ThemeFieldCols.CreateTime) = Format(Now, "yyyyMMddhhmmss")
+            dRow2Att(TORTERIOTheme.ThemeFieldCols.CreateTime) = Format(Now, "yyyyMMddHHmmss")
             dRow2Att(TORTERIOTheme.ThemeFieldCols.StdValue) = ""
             dRow2Att(TORTERIOTheme.ThemeFieldCols.ReadOnlyF) = True
             '+++ addTextItem to theme
@@ -1577,6 +1577,7 @@ Public Class DrareLin
                             SourceSset = getViewports(AcadDoc.Editor, DestLayoutName)
                             If SourceSset Is Nothing OrElse SourceSset.Count = 0 Then
                                 tmpBldViewP = New Viewport
+                                destBtr.AppendEntity(tmpBldViewP)
                                 TrAct.AddNewlyCreatedDBObject(tmpBldViewP, True)
                             Else
                                 tmpBldViewP = getObjectByObjectID(TrAct, SourceSset.GetObjectIds(0), OpenMode.ForWrite)

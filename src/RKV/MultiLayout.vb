@@ -23,9 +23,9 @@ Public Class MultiLayout
             Dim OutDir = My.Settings.ExportDwfXml_OutputDirectory
 
             If RebaulidStructure Then
-                ' Mirrors the drawing's path below the export root. This needs acaddoc.Name to be
-                ' at least as long as that root setting.
-                OutDir = OutDir & acaddoc.Name.Substring(My.Settings.ExportDwfXml_OutputDirectory.Length)
+                ' Mirrors the drawing's folder below PathFromMultiImp, as exportGeom does. The
+                ' drawing folder must start with PathFromMultiImp.
+                OutDir &= "\" & IO.Path.GetDirectoryName(acaddoc.Name).Substring(PathFromMultiImp.Length)
             End If
 
             If Not System.IO.Directory.Exists(OutDir) Then System.IO.Directory.CreateDirectory(OutDir)
@@ -68,6 +68,7 @@ Public Class MultiLayout
             tr.Dispose()
 
         Catch ex As Exception
+            TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler bei der Bewertung der Elemente im Layout " & tmpLay.Layoutname, "TORTERIO.RKV.MultiLayout.BewerteElemLayout", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.All, False, Nothing)
             If tr IsNot Nothing Then tr.Dispose()
         End Try
     End Sub

@@ -102,6 +102,7 @@ Public Class RKVPlot
                     End If
                 Next id
                 myTr.Commit()
+                myTr.Dispose()
                 If Not myLock Is Nothing Then
                     myLock.Dispose()
                 End If
@@ -192,6 +193,7 @@ Public Class RKVPlot
                 DWFPageDataColl.Add(DWFPageData)
                 dwfParam.PageData = DWFPageDataColl
                 Teigha.Export_Import.Export_Import.ExportDwf(dwfParam)
+                If ResetToCurrentSpace Then lyoutMan.CurrentLayout = OldLayout
 
             Else
                 Call TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Unzureichende Parameter bei Funktionsaufruf", _
@@ -206,7 +208,11 @@ Public Class RKVPlot
 
             Return Plot
         Catch ex As System.Exception
-            ' Any exception returns False with no message logged.
+            ' Any exception returns False with no message logged; the open transaction is
+            ' disposed, which drops any changes made through it.
+            If Not myTr Is Nothing Then
+                myTr.Dispose()
+            End If
             Return False
         End Try
     End Function

@@ -70,6 +70,7 @@ Public Module cHatchOutline
             TrAct.Commit()
 
         Catch ex As Exception
+            TORTERIOTools.TORTERIOMessaging.MessageAdd("Fehler beim Erzeugen der Schraffur-Umrandung", "TORTERIO.Tools.cHatchOutline.getHatchOutlineHandles", ex)
 
 
         Finally
@@ -131,7 +132,7 @@ Public Module cHatchOutline
 
                                 For Each edge As Curve2d In Loop1.Curves
 
-                                    ' A failing edge is skipped without notice; the loop is still
+                                    ' A failing edge is skipped with a message; the loop is still
                                     ' closed from the points of the remaining edges.
                                     Try
                                         Select Case edge.GetType.ToString
@@ -233,6 +234,7 @@ Public Module cHatchOutline
 
                                         End Select
                                     Catch ex As Exception
+                                        TORTERIOTools.TORTERIOMessaging.MessageAdd("Schraffur-Kante konnte nicht segmentiert werden", "TORTERIO.Tools.cHatchOutline.getHatchBordersSegmented", ex)
                                     End Try
 
                                 Next
@@ -254,6 +256,9 @@ Public Module cHatchOutline
                             End If
 
                         End If
+                    Else
+                        ' A loop skipped by its type is disposed the same way.
+                        hatchPoly.Dispose()
                     End If
                 Next
             End If

@@ -49,6 +49,12 @@ Public Class CommandTests
         Dim ViewportXml As String = IO.File.ReadAllText(Host.OutputFile("Plan-EG_~Viewp~_.xml"))
         Assert.Contains("TORTERIOAcadViewport", ViewportXml)
         Assert.Contains("<x>-100</x>", ViewportXml)
+        '+++ plotted with the layout's content shifted to the origin, and put back afterwards
+        Using Stream As IO.FileStream = IO.File.OpenRead(Host.OutputFile("Plan-EG_~Viewp~_.xml"))
+            Dim ViewP As TORTERIO.XMLStructure.TORTERIOAcadViewport = CType(New Runtime.Serialization.Formatters.Soap.SoapFormatter().Deserialize(Stream), Collection)(1)
+            Assert.Equal({0.0, 0.0}, {ViewP.InkedAreaPaperLL.x, ViewP.InkedAreaPaperLL.y})
+        End Using
+        Assert.Equal(New Teigha.Geometry.Point3d(5, 5, 0), Host.Entities(BlockTableRecord.PaperSpace).OfType(Of BlockReference).First().Position)
         Using TrAct As Transaction = Host.Doc.TransactionManager.StartTransaction()
             Dim Layers As LayerTable = TrAct.GetObject(Host.Doc.Database.LayerTableId, OpenMode.ForRead)
             Assert.False(CType(TrAct.GetObject(Layers("0"), OpenMode.ForRead), LayerTableRecord).IsOff)
@@ -75,6 +81,14 @@ Public Class CommandTests
 
         Assert.Contains("Kein Dwf-Printer", CommandLine)
         Assert.Empty(IO.Directory.GetFiles(Host.OutputDir))
+    End Sub
+
+    <Fact>
+    Public Sub ExportReportsTheRatingFailingOnAnOutputFolderThatCannotBeMade()
+        IO.File.WriteAllText(Host.OutputFile("Blocked"), "")
+        TORTERIO.My.MySettings.Default.ExportDwfXml_OutputDirectory = Host.OutputFile("Blocked")
+
+        Assert.Contains("Fehler bei der Bewertung der Elemente im Layout Layout1", Host.Run("RKVEXPORT"))
     End Sub
 
     <Fact>

@@ -160,6 +160,35 @@ Public Class GraphModelTests
     End Sub
 
     <Fact>
+    Public Sub BlockDefinitionPutsAnElementBackWhenItsConversionFails()
+        IO.File.WriteAllText(Host.OutputFile("Broken.png"), "no image")
+        Using TrAct As Transaction = Host.Doc.TransactionManager.StartTransaction()
+            Dim Blocks As BlockTable = TrAct.GetObject(Host.Doc.Database.BlockTableId, OpenMode.ForRead)
+            Dim Block As BlockTableRecord = TrAct.GetObject(Blocks("GASVENTIL"), OpenMode.ForWrite)
+            Block.Origin = New Teigha.Geometry.Point3d(5, 5, 0)
+            Dim Image As New RasterImage() With {.Path = Host.OutputFile("Broken.png"), .Width = 2, .Height = 2}
+            Block.AppendEntity(Image)
+            Image.Layer = "0"
+
+            Assert.ThrowsAny(Of Exception)(Function() TORTERIO.mBlockdefs.GetBlockDefinition(Block, TrAct, New ISHGDocument(), 1))
+            Assert.Equal(Teigha.Geometry.Point3d.Origin, Image.Orientation.Origin)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EllipticalArcOverParameterZeroKeepsItsSweep()
+        Using TrAct As Transaction = Host.Doc.TransactionManager.StartTransaction()
+            Dim Blocks As BlockTable = TrAct.GetObject(Host.Doc.Database.BlockTableId, OpenMode.ForRead)
+            Dim Block As BlockTableRecord = TrAct.GetObject(Blocks("GASVENTIL"), OpenMode.ForWrite)
+            Dim Arc As New Ellipse(Teigha.Geometry.Point3d.Origin, Teigha.Geometry.Vector3d.ZAxis, New Teigha.Geometry.Vector3d(4, 0, 0), 0.5, 5 * System.Math.PI / 3, System.Math.PI / 3)
+            Block.AppendEntity(Arc)
+            Arc.Layer = "0"
+
+            Assert.Equal(120, TORTERIO.mBlockdefs.EllipticalArcOptions(Arc, Block, TrAct, New ISHGDocument()).TotalAngle, 6)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ByLayerColourComesFromTheNamedLayerAndLayerZeroTakesTheInstanceColour()
         Dim Db As Database = Host.Doc.Database
         Dim ByLayer = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByLayer, 256)

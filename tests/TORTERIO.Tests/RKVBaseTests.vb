@@ -119,6 +119,24 @@ Public Class RKVBaseTests
         Assert.Equal(Host.OutputFile("Plan-EG.dwf"), Objs(1).Layouts("Layout1").DWFFullName)
     End Sub
 
+    <Fact>
+    Public Sub RatingMirrorsTheDrawingsFolderBelowTheImportPath()
+        TORTERIO.My.MySettings.Default.ExportDwfXml_OutputDirectory = Host.OutputFile("Out")
+        Dim Layout As TORTERIOLayout = DrareLin.getDwfLayouts(Host.Doc, "RKV_RAHMEN", "RAHMEN").Single()
+        Dim Objs As List(Of RKVResultObj) = Collect()
+        MultiLayout.BewerteElemLayout(Host.Doc, Layout, Objs, DrareLin.GetViewPEdges(Host.Doc, Layout.objID, True), New RKVSettings(), IO.Path.GetTempPath(), True)
+        Assert.Equal(IO.Path.Combine(Host.OutputFile("Out") & "\" & IO.Path.GetFileName(Host.OutputDir), "Plan-EG.dwf"), Objs(1).Layouts("Layout1").DWFFullName)
+    End Sub
+
+    <Fact>
+    Public Sub PlotOfAMissingLayoutFailsAndDropsItsChanges()
+        Assert.False(RKVPlot.Plot(Host.Doc, Host.OutputFile("Plan.dwf"), 400, "", "DWF6 ePlot.pc3", "ISO_A3_(420.00_x_297.00_MM)", "NoSuchLayout", False, False))
+        Using TrAct As Transaction = Host.Doc.TransactionManager.StartTransaction()
+            Dim Layers As LayerTable = TrAct.GetObject(Host.Doc.Database.LayerTableId, OpenMode.ForRead)
+            Assert.False(CType(TrAct.GetObject(Layers("0"), OpenMode.ForRead), LayerTableRecord).IsOff)
+        End Using
+    End Sub
+
     Private Function TitleBlock() As BlockReference
         Return Host.Entities(BlockTableRecord.PaperSpace).OfType(Of BlockReference).Single()
     End Function

@@ -84,7 +84,7 @@ Public Class DrareLin
                                       ByVal CopyLayout As Boolean, _
                                       ByVal layouts2export As List(Of TORTERIOLayout), _
                                       ByVal PathFromMultiImp As String, _
-                                      ByVal RebaulidStructure As Boolean, _
+                                      ByVal RebuildStructure As Boolean, _
                                       ByVal ExportXRefItems As Boolean, _
                                       ByVal ignoreMoreViewports As Boolean, _
                                       ByVal toIFC As Boolean) As Boolean
@@ -139,7 +139,7 @@ Public Class DrareLin
 
                 If isOKDir Then
                     If DrareLinSettings.checkSettings Then
-                        If RebaulidStructure Then
+                        If RebuildStructure Then
                             ' The drawing's folder below PathFromMultiImp is mirrored under
                             ' OutputDir. The drawing folder must start with PathFromMultiImp, or
                             ' Substring throws. Example: PathFromMultiImp "C:\Plans" and drawing
@@ -627,8 +627,8 @@ Public Class DrareLin
                                     AttItems = tmpobj.getAttributes(iTrAct, AttTransColl)
                                 End If
                             ElseIf ObjTyp = GetType(RKVResultPoint).ToString Then
-                                Dim lineobj As RKVResultPoint = CType(resobj, RKVResultPoint)
-                                AttItems = CType(lineobj, RKVResultObj).getAttributes(iTrAct, AttTransColl)
+                                Dim pointobj As RKVResultPoint = CType(resobj, RKVResultPoint)
+                                AttItems = pointobj.getAttributes(iTrAct, AttTransColl)
                             Else
                             End If
                             If AttItems IsNot Nothing AndAlso AttItems.Count > 0 Then
@@ -741,12 +741,12 @@ Public Class DrareLin
                 '+++ Clean up old xml-file
                 Dim xmlfile As String = getXMLViewpName(AcadDoc, DrareLinSettings.RKVConfExport_DwfXml_OutputDirectory, dwffilename)
                 If IO.File.Exists(xmlfile) Then IO.File.Delete(xmlfile)
-                Dim XMLSerializer = New System.Runtime.Serialization.Formatters.Soap.SoapFormatter()
+                Dim SoapSerializer = New System.Runtime.Serialization.Formatters.Soap.SoapFormatter()
                 ' FileMode.CreateNew throws when the file exists, which is why the old file is
                 ' deleted first. Any error here is swallowed, and the function then returns False.
                 Dim xmlfs As New IO.FileStream(xmlfile, IO.FileMode.CreateNew)
 
-                XMLSerializer.Serialize(xmlfs, coll1)
+                SoapSerializer.Serialize(xmlfs, coll1)
                 xmlfs.Close()
                 ReturnValue = True
             Catch ex As Exception
@@ -765,7 +765,7 @@ Public Class DrareLin
             Dim currentLayout As String = .CurrentLayout
             Dim TrAct As Transaction = Nothing
             Try
-                Dim BasisLayout As AcadDocument = AcadVersionSpecific.getAcadDocCOM(AcadDoc, True)
+                Dim AcadDocCom As AcadDocument = AcadVersionSpecific.getAcadDocCOM(AcadDoc, True)
                 currentLayout = .CurrentLayout
                 If .CurrentLayout.ToUpper <> LayoutName Then .CurrentLayout = LayoutName
                 Dim VpSset As SelectionSet = getViewports(AcadDoc.Editor, LayoutName)
@@ -792,8 +792,8 @@ Public Class DrareLin
                         ' The space switches and regens let VIEWCTR be read inside the viewport
                         ' while in model space. With the WCS active, the value is in world model
                         ' coordinates.
-                        BasisLayout.MSpace = False
-                        BasisLayout.Regen(BricscadDb.AcRegenType.acAllViewports)
+                        AcadDocCom.MSpace = False
+                        AcadDocCom.Regen(BricscadDb.AcRegenType.acAllViewports)
                         AcadDoc.Editor.SwitchToPaperSpace()
 
                         AcadDoc.Editor.Regen()
@@ -801,23 +801,23 @@ Public Class DrareLin
                         AcadDoc.Editor.SwitchToModelSpace()
                         AcadDoc.Editor.Regen()
 
-                        BasisLayout.MSpace = True
+                        AcadDocCom.MSpace = True
 
                         Dim ucs As BricscadDb.AcadUCS = Nothing
                         Try
                             ' Item throws when no UCS named "WCS" exists, and one is then created
                             ' with world origin and axes.
-                            BasisLayout.ActiveUCS = BasisLayout.UserCoordinateSystems.Item("WCS")
+                            AcadDocCom.ActiveUCS = AcadDocCom.UserCoordinateSystems.Item("WCS")
                         Catch ex As Exception
-                            BasisLayout.ActiveUCS = BasisLayout.UserCoordinateSystems.Add(New Double() {0.0, 0.0, 0.0}, New Double() {1.0, 0.0, 0.0}, New Double() {0.0, 1.0, 0.0}, "WCS")
+                            AcadDocCom.ActiveUCS = AcadDocCom.UserCoordinateSystems.Add(New Double() {0.0, 0.0, 0.0}, New Double() {1.0, 0.0, 0.0}, New Double() {0.0, 1.0, 0.0}, "WCS")
                         End Try
 
-                        BasisLayout.Regen(BricscadDb.AcRegenType.acAllViewports)
+                        AcadDocCom.Regen(BricscadDb.AcRegenType.acAllViewports)
                         Dim VPWEcs() As Double
-                        VPWEcs = BasisLayout.GetVariable("VIEWCTR")
+                        VPWEcs = AcadDocCom.GetVariable("VIEWCTR")
 
-                        BasisLayout.MSpace = False
-                        BasisLayout.Regen(BricscadDb.AcRegenType.acAllViewports)
+                        AcadDocCom.MSpace = False
+                        AcadDocCom.Regen(BricscadDb.AcRegenType.acAllViewports)
 
                         Dim ViewpPaperCtr As New Teigha.Geometry.Point3d(ViewP.ViewCenter.X, ViewP.ViewCenter.Y, 0)
                         ViewpPaperCtr = mmath.RotateVector(New Teigha.Geometry.Point3d(0, 0, 0), ViewpPaperCtr, ViewP.TwistAngle * -1)
@@ -953,7 +953,7 @@ Public Class DrareLin
             Dim currentLayout As String = .CurrentLayout
             Dim TrAct As Transaction = Nothing
             Try
-                Dim BasisLayout As AcadDocument = AcadVersionSpecific.getAcadDocCOM(AcadDoc, True)
+                Dim AcadDocCom As AcadDocument = AcadVersionSpecific.getAcadDocCOM(AcadDoc, True)
                 currentLayout = .CurrentLayout
                 TrAct = AcadDoc.TransactionManager.StartTransaction()
                 Dim Layout2Plot As Teigha.DatabaseServices.Layout = CType(TrAct.GetObject(LayoutID, OpenMode.ForRead), Teigha.DatabaseServices.Layout)
@@ -982,23 +982,23 @@ Public Class DrareLin
                         Dim VPWidth As Double = VP2Plot.Width * (VP2Plot.ViewHeight / VP2Plot.Height)
                         '+++ set ModelSpace active in basislayout
                         Try
-                            BasisLayout.MSpace = False
-                            BasisLayout.MSpace = False
-                            BasisLayout.MSpace = True
+                            AcadDocCom.MSpace = False
+                            AcadDocCom.MSpace = False
+                            AcadDocCom.MSpace = True
 
                             Dim ucs As BricscadDb.AcadUCS = Nothing
                             Try
-                                BasisLayout.ActiveUCS = BasisLayout.UserCoordinateSystems.Item("WCS")
+                                AcadDocCom.ActiveUCS = AcadDocCom.UserCoordinateSystems.Item("WCS")
                             Catch ex As Exception
-                                BasisLayout.ActiveUCS = BasisLayout.UserCoordinateSystems.Add(New Double() {0.0, 0.0, 0.0}, New Double() {1.0, 0.0, 0.0}, New Double() {0.0, 1.0, 0.0}, "WCS")
+                                AcadDocCom.ActiveUCS = AcadDocCom.UserCoordinateSystems.Add(New Double() {0.0, 0.0, 0.0}, New Double() {1.0, 0.0, 0.0}, New Double() {0.0, 1.0, 0.0}, "WCS")
                             End Try
 
 
-                            BasisLayout.Regen(BricscadDb.AcRegenType.acAllViewports)
+                            AcadDocCom.Regen(BricscadDb.AcRegenType.acAllViewports)
                             Dim VPWEcs() As Double
-                            VPWEcs = BasisLayout.GetVariable("VIEWCTR")
+                            VPWEcs = AcadDocCom.GetVariable("VIEWCTR")
 
-                            BasisLayout.MSpace = False
+                            AcadDocCom.MSpace = False
 
 
                             Dim ViewpPaperCtr As New Teigha.Geometry.Point3d(VP2Plot.ViewCenter.X, VP2Plot.ViewCenter.Y, 0)
@@ -1217,15 +1217,15 @@ Public Class DrareLin
             ElseIf GewerkItem.ExportXmlSymbPath = String.Empty AndAlso (GewerkItem.ExportXmlSymbName = String.Empty OrElse GewerkItem.ExportXmlSymbName = "Kein Symbol") Then
 
 
-                Dim tmpTrActt As Transaction = TrAct
-                If ResPntObj.pIsFromXRef Then tmpTrActt = RKVConfigDb.GetXrefTrAct(ResPntObj.XRefDwgName, ResPntObj.XRefHandle)
-                Dim TmpBlkRef As BlockReference = tmpTrActt.GetObject(ResPntObj.pOrigEntID, OpenMode.ForWrite)
+                Dim tmpTrAct As Transaction = TrAct
+                If ResPntObj.pIsFromXRef Then tmpTrAct = RKVConfigDb.GetXrefTrAct(ResPntObj.XRefDwgName, ResPntObj.XRefHandle)
+                Dim TmpBlkRef As BlockReference = tmpTrAct.GetObject(ResPntObj.pOrigEntID, OpenMode.ForWrite)
                 TmpBlkRef.TransformBy(ResPntObj.XRefMatrix)
 
                 If Not GraphDoc.GeomGroupDefinitions.ContainsKey(ResAcadBlkName) Then
-                    Dim BTR As BlockTableRecord = tmpTrActt.GetObject(TmpBlkRef.BlockTableRecord, OpenMode.ForRead)
+                    Dim BTR As BlockTableRecord = tmpTrAct.GetObject(TmpBlkRef.BlockTableRecord, OpenMode.ForRead)
                     '+++ we might need a group definition
-                    Dim GGroupDef As ISHGGroupDefinition = mBlockdefs.GetBlockDefinition(BTR, tmpTrActt, GraphDoc, SegSize / System.Math.Abs(TmpBlkRef.ScaleFactors.X))
+                    Dim GGroupDef As ISHGGroupDefinition = mBlockdefs.GetBlockDefinition(BTR, tmpTrAct, GraphDoc, SegSize / System.Math.Abs(TmpBlkRef.ScaleFactors.X))
                     Dim GrDef As ISHGGroupDefinition = GraphDoc.AddGroupDefiniton(ResAcadBlkName, GGroupDef)
                 End If
 
@@ -1243,9 +1243,9 @@ Public Class DrareLin
                 ' Rotation is converted to degrees. A block whose normal does not point up turns
                 ' the other way, so the angle is mirrored. Example: 30 degrees becomes 330.
                 If TmpBlkRef.Normal.Z > 0 Then
-                    GrInst.Rotation = 180 * ResPntObj.getRotation(tmpTrActt) / System.Math.PI
+                    GrInst.Rotation = 180 * ResPntObj.getRotation(tmpTrAct) / System.Math.PI
                 Else
-                    GrInst.Rotation = 360 - 180 * ResPntObj.getRotation(tmpTrActt) / System.Math.PI
+                    GrInst.Rotation = 360 - 180 * ResPntObj.getRotation(tmpTrAct) / System.Math.PI
                 End If
 
                 GrInst.ScaleX = TmpBlkRef.ScaleFactors.X
@@ -1256,28 +1256,28 @@ Public Class DrareLin
                 GrInst.HID = ResPntObj.pIDResultValue_HID
 
                 GrInst.AcadHandle = Hex(ResPntObj.pOrigEntID.Handle.Value)
-                GrInst.AcadLayer = ResPntObj.getLayerName(tmpTrActt)
+                GrInst.AcadLayer = ResPntObj.getLayerName(tmpTrAct)
                 GrInst.AcadXRefPath = ResPntObj.XRefDwgName
 
                 If ResPntObj IsNot Nothing AndAlso ResPntObj.Attributes IsNot Nothing Then
                     For Each CompAttItem As RKVResultAttItem In ResPntObj.Attributes
-                        Dim TmpBlkAttRef As AttributeReference = BlockRefGetAttRef(tmpTrActt, TmpBlkRef.AttributeCollection, CompAttItem.pNameOrig, OpenMode.ForRead)
-                        Dim blAttLay As LayerTableRecord = tmpTrActt.GetObject(TmpBlkAttRef.LayerId, OpenMode.ForRead, False)
+                        Dim TmpBlkAttRef As AttributeReference = BlockRefGetAttRef(tmpTrAct, TmpBlkRef.AttributeCollection, CompAttItem.pNameOrig, OpenMode.ForRead)
+                        Dim blAttLay As LayerTableRecord = tmpTrAct.GetObject(TmpBlkAttRef.LayerId, OpenMode.ForRead, False)
                         ' Attribute positions are stored relative to the group instance's
                         ' insertion point.
                         Dim AttPos As New TORTERIOPoint(CompAttItem.pPosition.X - GrInst.X, CompAttItem.pPosition.Y - GrInst.Y, CompAttItem.pPosition.Z - GrInst.Z, 0)
                         Dim GAtt As New ISHGAttribute(AttPos, CompAttItem.pValue)
 
-                        Dim TmpColor As System.Drawing.Color = mBlockdefs.GetElementColor(TmpBlkAttRef.Color, GAtt, TmpBlkAttRef.Layer, TmpBlkAttRef.Database, tmpTrActt)
+                        Dim TmpColor As System.Drawing.Color = mBlockdefs.GetElementColor(TmpBlkAttRef.Color, GAtt, TmpBlkAttRef.Layer, TmpBlkAttRef.Database, tmpTrAct)
 
                         ''+++ LayerName := GroupDefName + "_" + Entity.Layer
-                        Dim ReturnString As String = GrInst.Name & "_" & TmpBlkAttRef.Layer
+                        Dim AttLayerName As String = GrInst.Name & "_" & TmpBlkAttRef.Layer
                         Dim AttAlignPt As TORTERIOPoint = mBlockdefs.Point3dToTORTERIOPoint(TmpBlkAttRef.AlignmentPoint)
                         GAtt.Document = GraphDoc
-                        GAtt.LayerName = ReturnString
+                        GAtt.LayerName = AttLayerName
                         GAtt.AcadLayer = TmpBlkAttRef.Layer
                         GAtt.AcadHandle = Hex(TmpBlkAttRef.Handle.Value)
-                        GAtt.LineWidth = mBlockdefs.GetElementWidth(TmpBlkAttRef.LineWeight, GAtt, TmpBlkAttRef.Database, tmpTrActt)
+                        GAtt.LineWidth = mBlockdefs.GetElementWidth(TmpBlkAttRef.LineWeight, GAtt, TmpBlkAttRef.Database, tmpTrAct)
                         GAtt.AlignmentPoint = AttAlignPt
                         GAtt.Alignment = TmpBlkAttRef.Justify
                         GAtt.TextHeight = TmpBlkAttRef.Height
@@ -1299,7 +1299,7 @@ Public Class DrareLin
                         GAtt.LayerPlotable = blAttLay.IsPlottable
 
 
-                        Dim TmpTextStyle As Teigha.DatabaseServices.TextStyleTableRecord = tmpTrActt.GetObject(TmpBlkAttRef.TextStyleId, OpenMode.ForRead)
+                        Dim TmpTextStyle As Teigha.DatabaseServices.TextStyleTableRecord = tmpTrAct.GetObject(TmpBlkAttRef.TextStyleId, OpenMode.ForRead)
                         If TmpTextStyle IsNot Nothing Then
                             Dim PFD As BricscadGr.FontDescriptor = TmpTextStyle.Font
                             Dim tfs As FontStyle = FontStyle.Regular
@@ -1486,7 +1486,7 @@ Public Class DrareLin
         Dim ReturnValue As Boolean = False
         With Teigha.DatabaseServices.LayoutManager.Current
             Dim TrAct As Transaction = Nothing
-            Dim exportOkDisplayViewportPrefOLD As Boolean = AcadVersionSpecific.getAcadDocCOM(AcadDoc, True).Application.Preferences.Display.LayoutCreateViewport
+            Dim oldLayoutCreateViewport As Boolean = AcadVersionSpecific.getAcadDocCOM(AcadDoc, True).Application.Preferences.Display.LayoutCreateViewport
 
             Try
                 ' CreateLayout is made to create a default viewport, which is then reused as the
@@ -1630,7 +1630,7 @@ Public Class DrareLin
                     TrAct.Dispose()
                     TrAct = Nothing
                 End If
-                AcadVersionSpecific.getAcadDocCOM(AcadDoc, True).Application.Preferences.Display.LayoutCreateViewport = exportOkDisplayViewportPrefOLD
+                AcadVersionSpecific.getAcadDocCOM(AcadDoc, True).Application.Preferences.Display.LayoutCreateViewport = oldLayoutCreateViewport
             End Try
         End With
         Return ReturnValue
@@ -1891,29 +1891,29 @@ GO
 
     ''' <summary>
     ''' Required attribute types are checked only while the table holds fewer rows than there are
-    ''' required names. addNew is True when the name was found, and a type is added only when it was
-    ''' not.
+    ''' required names. A type is added only for a required name that the table does not hold
+    ''' yet.
     ''' </summary>
     Private Shared Sub CheckDBAttTypes()
-        Dim missaing As New Dictionary(Of String, String)
-        missaing.Add("NAME", "STRING")
-        missaing.Add("ATTRIBUTE_VALUE", "STRING")
-        missaing.Add("LOCATION_X", "FLOAT")
-        missaing.Add("LOCATION_Y", "FLOAT")
-        missaing.Add("LOCATION_Z", "FLOAT")
+        Dim required As New Dictionary(Of String, String)
+        required.Add("NAME", "STRING")
+        required.Add("ATTRIBUTE_VALUE", "STRING")
+        required.Add("LOCATION_X", "FLOAT")
+        required.Add("LOCATION_Y", "FLOAT")
+        required.Add("LOCATION_Z", "FLOAT")
 
         Dim TabAttTypes As DataTable = RKVConfigDb.RunQuery("SELECT PLAN_ATTRIBUTE_NAME FROM RKV.T_PLAN_ATTRIBUTE_TYPES", True)
-        If TabAttTypes.Rows.Count < missaing.Count Then
-            For Each misskvpair As KeyValuePair(Of String, String) In missaing
-                Dim addNew As Boolean = False
+        If TabAttTypes.Rows.Count < required.Count Then
+            For Each reqkvpair As KeyValuePair(Of String, String) In required
+                Dim found As Boolean = False
                 For Each row As DataRow In TabAttTypes.Rows
-                    If row.ItemArray(0).ToString.ToUpper = misskvpair.Key.ToUpper Then
-                        addNew = True
+                    If row.ItemArray(0).ToString.ToUpper = reqkvpair.Key.ToUpper Then
+                        found = True
                         Exit For
                     End If
                 Next
-                If addNew = False Then
-                    AddAttributeType(misskvpair.Key, misskvpair.Value)
+                If found = False Then
+                    AddAttributeType(reqkvpair.Key, reqkvpair.Value)
                 End If
             Next
         End If

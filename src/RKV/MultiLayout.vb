@@ -12,7 +12,7 @@ Public Class MultiLayout
     ''' <param name="PathFromMultiImp">enthält das Verzeichnis in dem die RKV Export Strukur angelegt wurde</param>
     Public Shared Sub BewerteElemLayout(ByVal acaddoc As Document, ByVal tmpLay As TORTERIOLayout,
                                         ByRef ResObjects As List(Of RKVResultObj), ByVal Layoutpnts As Teigha.Geometry.Point3dCollection,
-                                        ByVal RKVSett As RKVSettings, ByVal PathFromMultiImp As String, ByVal RebaulidStructure As Boolean)
+                                        ByVal RKVSett As RKVSettings, ByVal PathFromMultiImp As String, ByVal RebuildStructure As Boolean)
         Dim layMgr As LayoutManager = LayoutManager.Current
         Dim actlayout = layMgr.CurrentLayout
         Dim tr As Teigha.DatabaseServices.Transaction = Nothing
@@ -22,7 +22,7 @@ Public Class MultiLayout
             Dim dwgPnts As Teigha.Geometry.Point2dCollection = Nothing
             Dim OutDir = My.Settings.ExportDwfXml_OutputDirectory
 
-            If RebaulidStructure Then
+            If RebuildStructure Then
                 ' Mirrors the drawing's folder below PathFromMultiImp, as exportGeom does. The
                 ' drawing folder must start with PathFromMultiImp.
                 OutDir &= "\" & IO.Path.GetDirectoryName(acaddoc.Name).Substring(PathFromMultiImp.Length)
@@ -38,13 +38,13 @@ Public Class MultiLayout
 
             'Alle Elemente durchlaufen
             For Each rkvResObj In ResObjects
-                Dim Tramact As Teigha.DatabaseServices.Transaction = tr
+                Dim TrAct As Teigha.DatabaseServices.Transaction = tr
                 ' Xref elements are read through their own xref transaction.
-                If rkvResObj.pIsFromXRef Then Tramact = RKVConfigDb.GetXrefTrAct(rkvResObj.XRefDwgName, rkvResObj.XRefHandle)
+                If rkvResObj.pIsFromXRef Then TrAct = RKVConfigDb.GetXrefTrAct(rkvResObj.XRefDwgName, rkvResObj.XRefHandle)
 
                 If rkvResObj.pOrigEntInModelSpace OrElse rkvResObj.pIsFromXRef Then
 
-                    Dim bwrtVal = GetBewertVal(Tramact, rkvResObj, Layoutpnts, RKVSett)
+                    Dim bwrtVal = GetBewertVal(TrAct, rkvResObj, Layoutpnts, RKVSett)
                     If bwrtVal > 0 Then
                         Dim bwert As New TORTERIOLayoutBewert(tmpLay.Layoutname, bwrtVal, DrareLin.getDwfFullName(acaddoc, tmpLay, OutDir))
                         If rkvResObj.Layouts Is Nothing Then rkvResObj.Layouts = New SortedList(Of String, TORTERIOLayoutBewert)
@@ -53,9 +53,9 @@ Public Class MultiLayout
                         rkvResObj.Layouts.Add(bwert.LayoutName, bwert)
                     End If
                 Else
-                    Dim BaseEnt = CType(Tramact.GetObject(rkvResObj.pOrigEntID, OpenMode.ForRead), Teigha.DatabaseServices.Entity)
-                    Dim BaseEntbtr = CType(Tramact.GetObject(BaseEnt.BlockId, OpenMode.ForRead), Teigha.DatabaseServices.BlockTableRecord)
-                    Dim layout = CType(Tramact.GetObject(BaseEntbtr.LayoutId, OpenMode.ForRead), Teigha.DatabaseServices.Layout)
+                    Dim BaseEnt = CType(TrAct.GetObject(rkvResObj.pOrigEntID, OpenMode.ForRead), Teigha.DatabaseServices.Entity)
+                    Dim BaseEntbtr = CType(TrAct.GetObject(BaseEnt.BlockId, OpenMode.ForRead), Teigha.DatabaseServices.BlockTableRecord)
+                    Dim layout = CType(TrAct.GetObject(BaseEntbtr.LayoutId, OpenMode.ForRead), Teigha.DatabaseServices.Layout)
                     ' Paper-space elements are not measured. They score 100 only on their own
                     ' layout, with names compared case-insensitively.
                     If layout.LayoutName.ToLower = tmpLay.Layoutname.ToLower Then
@@ -76,20 +76,20 @@ Public Class MultiLayout
     Private Shared Function GetBewertVal(ta As Transaction, obj As RKVResultObj, ByVal ViewpPnts As Point3dCollection, ByVal RKVSett As RKVSettings) As Integer
         ' A point element is rated by its single point. Other elements are rated by vertices
         ' segmented at the hatch outline distance.
-        Dim votringpnts = If(TypeOf (obj) Is RKVResultPoint, New Point3dCollection, obj.getSegmentedVertizes(ta, RKVSett.RKVImport_Hatch2OutlineSegDist))
-        If TypeOf (obj) Is RKVResultPoint Then votringpnts.Add(CType(obj, RKVResultPoint).Point)
+        Dim ratingPnts = If(TypeOf (obj) Is RKVResultPoint, New Point3dCollection, obj.getSegmentedVertizes(ta, RKVSett.RKVImport_Hatch2OutlineSegDist))
+        If TypeOf (obj) Is RKVResultPoint Then ratingPnts.Add(CType(obj, RKVResultPoint).Point)
 
         Dim nrMatches As Integer = 0
-        If votringpnts IsNot Nothing AndAlso votringpnts.Count > 0 Then
+        If ratingPnts IsNot Nothing AndAlso ratingPnts.Count > 0 Then
 
-            For Each Pnt As Point3d In votringpnts
+            For Each Pnt As Point3d In ratingPnts
                 If TORTERIOMath.PointInArea(Pnt, ViewpPnts) Then
                     nrMatches = nrMatches + 1
                 End If
             Next
             ' Division here is floating, and CInt rounds half to even. So 2 of 3 points inside
             ' gives 66.67, rated 67. 1 of 200 gives 0.5, rated 0, so no entry is made.
-            Return CInt(nrMatches / votringpnts.Count * 100)
+            Return CInt(nrMatches / ratingPnts.Count * 100)
         End If
         ' An element with no points rates 0.
         Return 0

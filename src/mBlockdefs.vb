@@ -22,11 +22,11 @@ Module mBlockdefs
         Dim GDefName As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
         If (Not Block.IsAnonymous And Not CType(Block, Teigha.DatabaseServices.DBObject).IsAProxy And Not Block.IsFromExternalReference And Not Block.IsFromExternalReference And Not Block.IsFromOverlayReference And Not Block.IsLayout) Then
             'Transformationamatrix
-            Dim TransCiruitBlockSpaceMatrix As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d()
+            Dim ToBlockOriginMatrix As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d()
             ' Moves every element so the block origin lands at 0,0. With origin (100, 50, 7), a
             ' point at (110, 60) becomes (10, 10). The origin's Z is not applied, so elevations
             ' stay as drawn.
-            TransCiruitBlockSpaceMatrix = Teigha.Geometry.Matrix3d.Displacement(New Teigha.Geometry.Vector3d(-1 * Block.Origin.X, -1 * Block.Origin.Y, 0))
+            ToBlockOriginMatrix = Teigha.Geometry.Matrix3d.Displacement(New Teigha.Geometry.Vector3d(-1 * Block.Origin.X, -1 * Block.Origin.Y, 0))
 
             geoGroup = New TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGGroupDefinition(GDefName)
             geoGroup.BlockUnit = Block.Units.ToString()
@@ -39,7 +39,7 @@ Module mBlockdefs
                 Dim TblBlockItem As Teigha.DatabaseServices.DBObject = TrAct.GetObject(TblBlockItemID, Teigha.DatabaseServices.OpenMode.ForWrite)
                 If TypeOf TblBlockItem Is Teigha.DatabaseServices.Entity Then
                     'Element 0 Verschieben
-                    CType(TblBlockItem, Teigha.DatabaseServices.Entity).TransformBy(TransCiruitBlockSpaceMatrix)
+                    CType(TblBlockItem, Teigha.DatabaseServices.Entity).TransformBy(ToBlockOriginMatrix)
                     Try
 
                         ' Elements on layer 0 are processed even when the layer is off or frozen or
@@ -190,7 +190,7 @@ Module mBlockdefs
                         End If
                     Finally
                         'Element 0 zurückversetzen
-                        CType(TblBlockItem, Teigha.DatabaseServices.Entity).TransformBy(TransCiruitBlockSpaceMatrix.Inverse)
+                        CType(TblBlockItem, Teigha.DatabaseServices.Entity).TransformBy(ToBlockOriginMatrix.Inverse)
                     End Try
                 End If
             Next

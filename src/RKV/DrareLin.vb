@@ -215,17 +215,17 @@ Public Class DrareLin
                                                         Dim tmpobj As List(Of RKVResultObj) = RKVResultObj.getFilteredObjs(ResObjects, GewerkItem, False)
                                                         saveGeomToXML(AcadDoc, layoutXmlDoc, GewerkItem, tmpobj, AttTransColl, RKVSettings.RKVImport_Hatch2OutlineSegDist, RKVSettings.RKVImport_Tolerance, exportLayout.Layoutname, ExportXRefItems, ConfigItem.isTemplateUebernahme)
                                                     Else
-                                                        Dim xmlDoc1 As New XMLDoc
-                                                        xmlDoc1.XMLPath = getXmlFullName(AcadDoc, GewerkItem, exportLayout, OutputDir)
-                                                        xmlDoc1.Compress = My.Settings.ExportXmlCompressed
-                                                        xmlDoc1.Binary = My.Settings.ExportXmlBinary
-                                                        xmlDoc1.ZipPackage = My.Settings.ExportMode2015
+                                                        Dim gewerkXmlDoc As New XMLDoc
+                                                        gewerkXmlDoc.XMLPath = getXmlFullName(AcadDoc, GewerkItem, exportLayout, OutputDir)
+                                                        gewerkXmlDoc.Compress = My.Settings.ExportXmlCompressed
+                                                        gewerkXmlDoc.Binary = My.Settings.ExportXmlBinary
+                                                        gewerkXmlDoc.ZipPackage = My.Settings.ExportMode2015
                                                         '+++ add nodes to xml for each ResultObject
                                                         Dim resObjs As List(Of RKVResultObj) = RKVResultObj.getFilteredObjs(ResObjects, GewerkItem, False)
-                                                        If saveGeomToXML(AcadDoc, xmlDoc1, GewerkItem, resObjs, AttTransColl, RKVSettings.RKVImport_Hatch2OutlineSegDist, RKVSettings.RKVImport_Tolerance, exportLayout.Layoutname, ExportXRefItems, ConfigItem.isTemplateUebernahme) = False Then
+                                                        If saveGeomToXML(AcadDoc, gewerkXmlDoc, GewerkItem, resObjs, AttTransColl, RKVSettings.RKVImport_Hatch2OutlineSegDist, RKVSettings.RKVImport_Tolerance, exportLayout.Layoutname, ExportXRefItems, ConfigItem.isTemplateUebernahme) = False Then
                                                             isOK = False
                                                         Else
-                                                            xmlDoc1.Save(True)
+                                                            gewerkXmlDoc.Save(True)
                                                         End If
                                                     End If
                                                 End If
@@ -491,9 +491,9 @@ Public Class DrareLin
                             Dim layoutHID As String = TORTERIOAcadConn.TORTERIOAcTools.BlockRefGetAttValue(TrAct, blkref.AttributeCollection, "HID")
                             Dim torterioLayoutKonfig As New TORTERIODrawingKonfig()
                             torterioLayoutKonfig.AddBlk(TrAct, blkref)
-                            Dim tmp As TORTERIOLayout = New TORTERIOLayout(TrAct, AktLayoutName, btr.LayoutId, blkref.ObjectId, layoutHID, torterioLayoutKonfig)
+                            Dim dwfLayout As TORTERIOLayout = New TORTERIOLayout(TrAct, AktLayoutName, btr.LayoutId, blkref.ObjectId, layoutHID, torterioLayoutKonfig)
                             '+++ collect informations in class
-                            ReturnValue.Add(tmp)
+                            ReturnValue.Add(dwfLayout)
                         Next
                     Else
                     End If
@@ -734,10 +734,10 @@ Public Class DrareLin
         Try
             Try
                 '+++
-                Dim coll1 As New Collection
+                Dim viewportColl As New Collection
 
                 Dim nxtViewp As TORTERIOAcadViewport = GetViewpFromLayout(AcadDoc, LayoutName, ResetToCurrentSpace, IgnoreMoreViewports)
-                coll1.Add(nxtViewp)
+                viewportColl.Add(nxtViewp)
                 '+++ Clean up old xml-file
                 Dim xmlfile As String = getXMLViewpName(AcadDoc, DrareLinSettings.RKVConfExport_DwfXml_OutputDirectory, dwffilename)
                 If IO.File.Exists(xmlfile) Then IO.File.Delete(xmlfile)
@@ -746,7 +746,7 @@ Public Class DrareLin
                 ' deleted first. Any error here is swallowed, and the function then returns False.
                 Dim xmlfs As New IO.FileStream(xmlfile, IO.FileMode.CreateNew)
 
-                SoapSerializer.Serialize(xmlfs, coll1)
+                SoapSerializer.Serialize(xmlfs, viewportColl)
                 xmlfs.Close()
                 ReturnValue = True
             Catch ex As Exception

@@ -152,12 +152,12 @@ Public Class RKVPlot
                     TurnOffLayer0(AcadDoc)
                 End If
                 Dim AcadDocCom As BricscadApp.AcadDocument = TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(AcadDoc, True)
-                Dim lyoutMan As Teigha.DatabaseServices.LayoutManager = Teigha.DatabaseServices.LayoutManager.Current
+                Dim LayoutMan As Teigha.DatabaseServices.LayoutManager = Teigha.DatabaseServices.LayoutManager.Current
 
                 ' LayoutName must name an existing layout of the current layout manager.
-                Dim lyour As Teigha.DatabaseServices.Layout = myTr.GetObject(lyoutMan.GetLayoutId(LayoutName), Teigha.DatabaseServices.OpenMode.ForWrite)
+                Dim PlotLayout As Teigha.DatabaseServices.Layout = myTr.GetObject(LayoutMan.GetLayoutId(LayoutName), Teigha.DatabaseServices.OpenMode.ForWrite)
                 Dim BackgroundPlot As Integer = AcadDocCom.GetVariable("BACKGROUNDPLOT")
-                Dim OldLayout As String = lyoutMan.CurrentLayout
+                Dim OldLayout As String = LayoutMan.CurrentLayout
                 ' Collapses doubled backslashes, except in UNC paths. For example,
                 ' "C:\\out\\a.dwf" becomes "C:\out\a.dwf", while "\\srv\share\a.dwf" stays as it
                 ' is.
@@ -165,11 +165,11 @@ Public Class RKVPlot
                     DWFFilename = DWFFilename.Replace("\\", "\")
                 End If
 
-                Dim invView As BricscadDb.AcadLayout
-                invView = lyour.AcadObject
+                Dim ComLayout As BricscadDb.AcadLayout
+                ComLayout = PlotLayout.AcadObject
                 ' The layout is made active before ZoomExtents, so the zoom applies to this
                 ' layout.
-                TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(AcadDoc, False).ActiveLayout = invView
+                TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(AcadDoc, False).ActiveLayout = ComLayout
 
                 Dim acadApp As BricscadApp.AcadApplication = AcadDocCom.Application
                 acadApp.ZoomExtents()
@@ -187,13 +187,13 @@ Public Class RKVPlot
 
                 dwfParam.MaxPointsInPolygon = 30
                 Dim DWFPageData As New Teigha.Export_Import.DWFPageData()
-                DWFPageData.Layout = lyour.LayoutName
+                DWFPageData.Layout = PlotLayout.LayoutName
                 Dim DWFPageDataColl As New Teigha.Export_Import.DwfPageDataCollection()
                 ' A single page, so only the named layout is exported.
                 DWFPageDataColl.Add(DWFPageData)
                 dwfParam.PageData = DWFPageDataColl
                 Teigha.Export_Import.Export_Import.ExportDwf(dwfParam)
-                If ResetToCurrentSpace Then lyoutMan.CurrentLayout = OldLayout
+                If ResetToCurrentSpace Then LayoutMan.CurrentLayout = OldLayout
 
             Else
                 Call TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Unzureichende Parameter bei Funktionsaufruf", _

@@ -12,14 +12,14 @@ Public Module cHatchOutline
     ''' </summary>
     Public Function GetHatchOutlinesList(ta As Transaction, tHatch As Hatch, tsegmentsize As Double) As List(Of List(Of Point2d))
 
-        Dim tBoarders = getHatchBordersSegmented(ta, tHatch, tsegmentsize)
-        If tBoarders IsNot Nothing Then
+        Dim tBorders = getHatchBordersSegmented(ta, tHatch, tsegmentsize)
+        If tBorders IsNot Nothing Then
             Dim tlistP As New List(Of List(Of Point2d))
-            For Each tolineBoard As Entity In tBoarders
-                tlistP.Add(Poly2PntList(tolineBoard))
+            For Each tBorder As Entity In tBorders
+                tlistP.Add(Poly2PntList(tBorder))
                 ' The segmented polylines are never added to the database; only their vertices are
                 ' kept, so each is disposed here.
-                tolineBoard.Dispose()
+                tBorder.Dispose()
             Next
 
             Return CleanPolys(tlistP)
@@ -46,18 +46,18 @@ Public Module cHatchOutline
 
                 Dim tHatch As Hatch = tEntity
 
-                Dim tBoarders = getHatchBordersSegmented(TrAct, tHatch, 40)
+                Dim tBorders = getHatchBordersSegmented(TrAct, tHatch, 40)
 
-                If tBoarders IsNot Nothing AndAlso tBoarders.Count > 0 Then
+                If tBorders IsNot Nothing AndAlso tBorders.Count > 0 Then
 
                     Dim BTR As BlockTableRecord
                     ' Outlines go into the block that owns the hatch, so they land in the same
                     ' space as the selected hatch.
                     BTR = TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, tEntity.OwnerId, OpenMode.ForWrite)
 
-                    For Each tolineBoard As Entity In tBoarders
-                        BTR.AppendEntity(tolineBoard)
-                        TrAct.AddNewlyCreatedDBObject(tolineBoard, True)
+                    For Each tBorder As Entity In tBorders
+                        BTR.AppendEntity(tBorder)
+                        TrAct.AddNewlyCreatedDBObject(tBorder, True)
                     Next
 
                 End If
@@ -269,15 +269,15 @@ Public Module cHatchOutline
 
             Dim retList As New DBObjectCollection
             ' Repeatedly takes the loop with the largest Area, so retList ends up ordered from
-            ' largest to smallest. closeST starts at -1, so even a zero-area loop gets picked and
+            ' largest to smallest. largestArea starts at -1, so even a zero-area loop gets picked and
             ' each pass removes one loop, which ends the loop. On equal areas the first one met
             ' wins.
             Do While allLoops.Count > 0
-                Dim closeST As Double = -1
+                Dim largestArea As Double = -1
                 Dim outLine As Polyline = Nothing
                 For Each tpoly As Polyline In allLoops
-                    If tpoly.Area > closeST Then
-                        closeST = tpoly.Area
+                    If tpoly.Area > largestArea Then
+                        largestArea = tpoly.Area
                         outLine = tpoly
                     End If
 
@@ -491,13 +491,13 @@ Public Module cHatchOutline
         Dim tret As New List(Of List(Of Point2d))
 
         For Each ttPoly As List(Of Point2d) In tPolys
-            Dim retru As Boolean = False
+            Dim isDouble As Boolean = False
             For i As Integer = 0 To tret.Count - 1
                 If TORTERIOMath.CmpArea(ttPoly, tret(i)) Then
-                    retru = True
+                    isDouble = True
                 End If
             Next
-            If retru = False Then
+            If isDouble = False Then
                 tret.Add(ttPoly)
             End If
 

@@ -19,8 +19,8 @@ Module mBlockdefs
     ''' </summary>
     Public Function GetBlockDefinition(ByVal Block As Teigha.DatabaseServices.BlockTableRecord, ByVal TrAct As Teigha.DatabaseServices.Transaction, ByVal xmlDoc As TORTERIO.TORTERIO2DEngine.TORTERIODocuments.ISHGDocument, ByVal segsize As Double) As ISHGGroupDefinition
         Dim geoGroup As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGGroupDefinition = Nothing
-        Dim GDefName As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
-        If (Not Block.IsAnonymous And Not CType(Block, Teigha.DatabaseServices.DBObject).IsAProxy And Not Block.IsFromExternalReference And Not Block.IsFromExternalReference And Not Block.IsFromOverlayReference And Not Block.IsLayout) Then
+        Dim GDefName As String = Block.Name
+        If (Not Block.IsAnonymous And Not Block.IsAProxy And Not Block.IsFromExternalReference And Not Block.IsFromExternalReference And Not Block.IsFromOverlayReference And Not Block.IsLayout) Then
             'Transformationamatrix
             Dim ToBlockOriginMatrix As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d()
             ' Moves every element so the block origin lands at 0,0. With origin (100, 50, 7), a
@@ -30,7 +30,7 @@ Module mBlockdefs
 
             geoGroup = New TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGGroupDefinition(GDefName)
             geoGroup.BlockUnit = Block.Units.ToString()
-            geoGroup.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            geoGroup.BlockName = Block.Name
             Dim blockExtents As New Teigha.DatabaseServices.Extents3d
             For Each TblBlockItemID As Teigha.DatabaseServices.ObjectId In Block
                 ' The item is opened for write because it is shifted by the origin offset now and
@@ -302,7 +302,7 @@ Module mBlockdefs
     Public Function PolylineOptions(ByVal Element As Teigha.DatabaseServices.Curve, ByVal Block As Teigha.DatabaseServices.BlockTableRecord, ByVal TrAct As Teigha.DatabaseServices.Transaction, ByVal XMLDoc As TORTERIO.TORTERIO2DEngine.TORTERIODocuments.ISHGDocument, ByVal SegTol As Double) As ISHGPolyLine
         Try
             Dim Poly As Teigha.DatabaseServices.Curve = Element
-            Dim layer As Teigha.DatabaseServices.LayerTableRecord = GetAcadLayer(CType(Poly, Teigha.DatabaseServices.Entity).LayerId, TrAct)
+            Dim layer As Teigha.DatabaseServices.LayerTableRecord = GetAcadLayer(Poly.LayerId, TrAct)
             Dim LayerColor As Color = layer.Color.ColorValue
             Dim PolyGuid As String = Guid.NewGuid.ToString
             Dim PolyPointsString As String = ""
@@ -347,7 +347,7 @@ Module mBlockdefs
                     xmlPolyline.LineWidth = -1
                     xmlPolyline.LineWidthCAD = LineWidthCad
                 Else
-                    xmlPolyline.LineWidth = GetElementWidth(CType(Poly, Teigha.DatabaseServices.Entity).LineWeight, xmlPolyline, Element.Database, TrAct)
+                    xmlPolyline.LineWidth = GetElementWidth(Poly.LineWeight, xmlPolyline, Element.Database, TrAct)
                 End If
             End If
 
@@ -361,7 +361,7 @@ Module mBlockdefs
                 xmlPolyline.Filled = False
             End If
 
-            xmlPolyline.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlPolyline.BlockName = Block.Name
             xmlPolyline.LayerPlotable = layer.IsPlottable
             Return xmlPolyline
 
@@ -381,14 +381,14 @@ Module mBlockdefs
             Dim GraphObjectId As String = Guid.NewGuid.ToString
             Dim xmlLine As New ISHGLinie(GraphObjectId, EndPoint, StartPoint)
             xmlLine.Document = XMLDoc
-            Dim layname As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name & "_" & Line.Layer
+            Dim layname As String = Block.Name & "_" & Line.Layer
             xmlLine.AcadHandle = Hex(Line.Handle.Value)
             xmlLine.LayerName = layname
             xmlLine.AcadLayer = Line.Layer
             xmlLine.LineWidth = GetElementWidth(Line.LineWeight, xmlLine, Element.Database, TrAct)
             Dim ElementColor As Color = GetElementColor(Line.Color, xmlLine, Line.Layer, Element.Database, TrAct)
             xmlLine.Color = ElementColor
-            xmlLine.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlLine.BlockName = Block.Name
             xmlLine.LayerPlotable = layer.IsPlottable
             Return xmlLine
         Catch ex As Exception
@@ -407,14 +407,14 @@ Module mBlockdefs
             Dim GraphObjectId As String = Guid.NewGuid.ToString
             Dim xmlCircle As New ISHGCircle(GraphObjectId, Center, radius)
             xmlCircle.Document = XMLDoc
-            Dim LayerString As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name & "_" & Circle.Layer
+            Dim LayerString As String = Block.Name & "_" & Circle.Layer
             xmlCircle.LayerName = LayerString
             xmlCircle.AcadLayer = Circle.Layer
             xmlCircle.AcadHandle = Hex(Circle.Handle.Value)
             xmlCircle.LineWidth = GetElementWidth(Circle.LineWeight, xmlCircle, Element.Database, TrAct)
             Dim ElementColor As Color = GetElementColor(Circle.Color, xmlCircle, Circle.Layer, Element.Database, TrAct)
             xmlCircle.Color = ElementColor
-            xmlCircle.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlCircle.BlockName = Block.Name
             xmlCircle.LayerPlotable = layer.IsPlottable
             Return xmlCircle
         Catch ex As Exception
@@ -431,8 +431,8 @@ Module mBlockdefs
             Dim LayerColor As Color = layer.Color.ColorValue
             Dim startAngle As Double = TORTERIO2DEngine.Math.Math.RadToDegree(Arc.StartAngle)
             Dim totalAngle As Double = TORTERIO2DEngine.Math.Math.RadToDegree(Arc.TotalAngle)
-            Dim SegmentStartPoint As TORTERIOGeometrics.TORTERIOPoint = Point3dToTORTERIOPoint(CType(Arc, Teigha.DatabaseServices.Curve).StartPoint)
-            Dim SegmentEndPoint As TORTERIOGeometrics.TORTERIOPoint = Point3dToTORTERIOPoint(CType(Arc, Teigha.DatabaseServices.Curve).EndPoint)
+            Dim SegmentStartPoint As TORTERIOGeometrics.TORTERIOPoint = Point3dToTORTERIOPoint(Arc.StartPoint)
+            Dim SegmentEndPoint As TORTERIOGeometrics.TORTERIOPoint = Point3dToTORTERIOPoint(Arc.EndPoint)
             Dim radius As Double = Arc.Radius
             Dim Center As TORTERIOGeometrics.TORTERIOPoint = Point3dToTORTERIOPoint(Arc.Center)
             Dim GraphObjectId As String = Guid.NewGuid.ToString
@@ -451,14 +451,14 @@ Module mBlockdefs
             End If
             Dim xmlArc As New ISHGArc(GraphObjectId, Center, startAngle, totalAngle, radius)
             xmlArc.Document = XMLDoc
-            Dim layname As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name & "_" & Arc.Layer
+            Dim layname As String = Block.Name & "_" & Arc.Layer
             xmlArc.LayerName = layname
             xmlArc.AcadLayer = Arc.Layer
             xmlArc.AcadHandle = Hex(Arc.Handle.Value)
             xmlArc.LineWidth = GetElementWidth(Arc.LineWeight, xmlArc, Element.Database, TrAct)
             Dim ElementColor As Color = GetElementColor(Arc.Color, xmlArc, Arc.Layer, Element.Database, TrAct)
             xmlArc.Color = ElementColor
-            xmlArc.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlArc.BlockName = Block.Name
             xmlArc.StartPoint = SegmentStartPoint
             xmlArc.EndPoint = SegmentEndPoint
             xmlArc.LayerPlotable = layer.IsPlottable
@@ -487,7 +487,7 @@ Module mBlockdefs
             End If
             Dim xmlImage As New ISHGIcon(ImageId, Center, ImageIcon)
             xmlImage.Document = XMLDoc
-            Dim layname As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name & "_" & Image.Layer
+            Dim layname As String = Block.Name & "_" & Image.Layer
             xmlImage.LayerName = layname
             xmlImage.AcadLayer = Image.Layer
             xmlImage.Scaled = True
@@ -496,7 +496,7 @@ Module mBlockdefs
             xmlImage.Rotation = Image.Rotation
             Dim ElementColor As Color = GetElementColor(Image.Color, xmlImage, Image.Layer, Element.Database, TrAct)
             xmlImage.Color = ElementColor
-            xmlImage.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlImage.BlockName = Block.Name
             xmlImage.LayerPlotable = layer.IsPlottable
             Return xmlImage
         Catch ex As Exception
@@ -525,14 +525,14 @@ Module mBlockdefs
             Dim xmlEllipse As New ISHGEllipse(GraphObjectId, Center, startPoint, endPoint)
             xmlEllipse.Document = XMLDoc
             xmlEllipse.AcadHandle = Hex(Ellipse.Handle.Value)
-            Dim LayerString As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name & "_" & Ellipse.Layer
+            Dim LayerString As String = Block.Name & "_" & Ellipse.Layer
             xmlEllipse.LayerName = LayerString
-            xmlEllipse.AcadLayer = CType(layer, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlEllipse.AcadLayer = layer.Name
             xmlEllipse.EllipsRotation = EllipseRotation
             xmlEllipse.LineWidth = GetElementWidth(Ellipse.LineWeight, xmlEllipse, Element.Database, TrAct)
             Dim ElementColor As Color = GetElementColor(Ellipse.Color, xmlEllipse, Ellipse.Layer, Element.Database, TrAct)
             xmlEllipse.Color = ElementColor
-            xmlEllipse.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlEllipse.BlockName = Block.Name
             xmlEllipse.LayerPlotable = layer.IsPlottable
             Return xmlEllipse
         Catch ex As Exception
@@ -563,8 +563,8 @@ Module mBlockdefs
             Dim TORTERIOTotalAngle As Double = (TORTERIOEndAngle - TORTERIOStartAngle + 360) Mod 360
             Dim GraphObjectId As String = Guid.NewGuid.ToString
 
-            Dim SegmentStartPoint As TORTERIOPoint = Point3dToTORTERIOPoint(CType(Ellipse, Teigha.DatabaseServices.Curve).StartPoint)
-            Dim SegmentEndPoint As TORTERIOPoint = Point3dToTORTERIOPoint(CType(Ellipse, Teigha.DatabaseServices.Curve).EndPoint)
+            Dim SegmentStartPoint As TORTERIOPoint = Point3dToTORTERIOPoint(Ellipse.StartPoint)
+            Dim SegmentEndPoint As TORTERIOPoint = Point3dToTORTERIOPoint(Ellipse.EndPoint)
 
 
             Dim MainAngle As Double = TORTERIO2DEngine.Math.Math.RadToDegree(TORTERIOMath.AngleFromXAxis(New Point2d(0, 0), New Point2d(MajorAxis.X, MajorAxis.Y)))
@@ -573,14 +573,14 @@ Module mBlockdefs
             Dim xmlEllipseArc As New ISHGEllipticalArc(GraphObjectId, Center, startPoint, endPoint, TORTERIOStartAngle, TORTERIOTotalAngle)
             xmlEllipseArc.Document = XMLDoc
             xmlEllipseArc.AcadHandle = Hex(Ellipse.Handle.Value)
-            Dim LayerString As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name & "_" & Ellipse.Layer
+            Dim LayerString As String = Block.Name & "_" & Ellipse.Layer
             xmlEllipseArc.LayerName = LayerString
-            xmlEllipseArc.AcadLayer = CType(layer, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlEllipseArc.AcadLayer = layer.Name
             xmlEllipseArc.EllipticalArcRotation = EllipseRotation
             xmlEllipseArc.LineWidth = GetElementWidth(Ellipse.LineWeight, xmlEllipseArc, Element.Database, TrAct)
             Dim ElementColor As Color = GetElementColor(Ellipse.Color, xmlEllipseArc, Ellipse.Layer, Element.Database, TrAct)
             xmlEllipseArc.Color = ElementColor
-            xmlEllipseArc.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlEllipseArc.BlockName = Block.Name
             xmlEllipseArc.StartPoint = SegmentStartPoint
             xmlEllipseArc.EndPoint = SegmentEndPoint
             xmlEllipseArc.EndAngle = TORTERIOEndAngle
@@ -608,11 +608,11 @@ Module mBlockdefs
                 layer = GetAcadLayer(hatch_solid.LayerId, TrAct)
                 ' A hatch can have several boundary loops, and each becomes its own outline below.
                 PointsList = Tools.cHatchOutline.GetHatchOutlinesList(TrAct, hatch_solid, segsize)
-                LayerColor = CType(Element, Hatch).Color
+                LayerColor = hatch_solid.Color
             ElseIf TypeOf Element Is Solid Then
                 Dim hatch_solid As Solid = Element
                 layer = GetAcadLayer(hatch_solid.LayerId, TrAct)
-                LayerColor = CType(Element, Solid).Color
+                LayerColor = hatch_solid.Color
                 Dim plane As New Plane(Point3d.Origin, Vector3d.ZAxis)
                 Dim pts As New List(Of Point2d)
                 ' Solid vertices are taken in the order 0, 1, 3, 2. The third and fourth stored
@@ -625,19 +625,19 @@ Module mBlockdefs
                 PointsList.Add(pts)
             End If
 
-            Dim xmlHatch As ISHGHatch = New ISHGHatch(HatchID, CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name)
+            Dim xmlHatch As ISHGHatch = New ISHGHatch(HatchID, Block.Name)
             xmlHatch.Document = XMLDoc
-            Dim LayerString As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name & "_" & CType(layer, Teigha.DatabaseServices.SymbolTableRecord).Name
+            Dim LayerString As String = Block.Name & "_" & layer.Name
             xmlHatch.LayerName = LayerString
-            xmlHatch.AcadLayer = CType(layer, Teigha.DatabaseServices.SymbolTableRecord).Name
-            Dim ElementColor As Color = GetElementColor(LayerColor, xmlHatch, CType(layer, Teigha.DatabaseServices.SymbolTableRecord).Name, Element.Database, TrAct)
+            xmlHatch.AcadLayer = layer.Name
+            Dim ElementColor As Color = GetElementColor(LayerColor, xmlHatch, layer.Name, Element.Database, TrAct)
             xmlHatch.Color = ElementColor
 
             ' Stores the colour after the white-to-black mapping, as the decimal ARGB integer in
             ' string form.
             xmlHatch.AcadElementColorInt = CType(ElementColor.ToArgb, String)
             xmlHatch.AcadHandle = Hex(Element.Handle.Value)
-            xmlHatch.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlHatch.BlockName = Block.Name
             xmlHatch.LayerPlotable = layer.IsPlottable
             If PointsList IsNot Nothing Then
                 For Each PointList As List(Of Point2d) In PointsList
@@ -688,7 +688,7 @@ Module mBlockdefs
                 Dim GuiId As String = Guid.NewGuid.ToString
                 Dim xmlText As New ISHGSingleText(GuiId, Position, Text)
                 Dim ElementColor As Color = GetElementColor(DBText.Color, xmlText, DBText.Layer, database, TrAct)
-                Dim LayerString As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name & "_" & DBText.Layer
+                Dim LayerString As String = Block.Name & "_" & DBText.Layer
                 xmlText.Document = XMLDoc
                 xmlText.LayerName = LayerString
                 xmlText.AcadLayer = DBText.Layer
@@ -701,7 +701,7 @@ Module mBlockdefs
                     Dim currFontStyle As New FontStyle
                     currFontStyle = FontStyle.Regular
                     ' An empty typeface falls back to Arial.
-                    Dim currFontName As String = CType(If(desc.TypeFace = "", "Arial", desc.TypeFace), String)
+                    Dim currFontName As String = If(desc.TypeFace = "", "Arial", desc.TypeFace)
                     currFontSize = If(desc.PitchAndFamily = 0, 12, desc.PitchAndFamily)
                     If desc.Bold Then
                         currFontStyle = currFontStyle Or FontStyle.Bold
@@ -726,7 +726,7 @@ Module mBlockdefs
                 xmlText.Backwards = DBText.IsMirroredInX
                 xmlText.Rotation = TORTERIO2DEngine.Math.Math.RadToDegree(DBText.Rotation)
                 xmlText.Color = ElementColor
-                xmlText.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+                xmlText.BlockName = Block.Name
                 xmlText.LayerPlotable = layer.IsPlottable
 
                 'Gezeichnete Begrenzung
@@ -761,15 +761,15 @@ Module mBlockdefs
             Dim attdef As Teigha.DatabaseServices.AttributeDefinition = Element
             ' For an attribute definition, TextString holds the default value. It is written to
             ' both the text and AcadVorgabe.
-            Dim AttributText As String = DirectCast(attdef, DBText).TextString
+            Dim AttributText As String = attdef.TextString
             Dim layer As Teigha.DatabaseServices.LayerTableRecord = GetAcadLayer(attdef.LayerId, TrAct)
             Dim LayerColor As Color = layer.Color.ColorValue
-            Dim AlignmentPoint As TORTERIOGeometrics.TORTERIOPoint = Point3dToTORTERIOPoint(DirectCast(attdef, DBText).AlignmentPoint)
-            Dim Position As TORTERIOGeometrics.TORTERIOPoint = Point3dToTORTERIOPoint(DirectCast(attdef, DBText).Position)
+            Dim AlignmentPoint As TORTERIOGeometrics.TORTERIOPoint = Point3dToTORTERIOPoint(attdef.AlignmentPoint)
+            Dim Position As TORTERIOGeometrics.TORTERIOPoint = Point3dToTORTERIOPoint(attdef.Position)
             Dim GuiId As String = Guid.NewGuid.ToString
             Dim xmlAttribut As New ISHGAttribute(GuiId, Position, AttributText)
             Dim ElementColor As Color = GetElementColor(attdef.Color, xmlAttribut, attdef.Layer, Element.Database, TrAct)
-            Dim layname As String = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name & "_" & attdef.Layer
+            Dim layname As String = Block.Name & "_" & attdef.Layer
             ' Marks this object as coming from a definition, not from an instance attribute.
             xmlAttribut.IsDefinition = True
             xmlAttribut.Document = XMLDoc
@@ -778,31 +778,31 @@ Module mBlockdefs
             xmlAttribut.AcadHandle = Hex(attdef.Handle.Value)
             xmlAttribut.LineWidth = GetElementWidth(attdef.LineWeight, xmlAttribut, Element.Database, TrAct)
             xmlAttribut.AlignmentPoint = AlignmentPoint
-            xmlAttribut.Alignment = DirectCast(attdef, DBText).Justify
-            xmlAttribut.TextHeight = DirectCast(attdef, DBText).Height
-            xmlAttribut.WidthFactor = DirectCast(attdef, DBText).WidthFactor
+            xmlAttribut.Alignment = attdef.Justify
+            xmlAttribut.TextHeight = attdef.Height
+            xmlAttribut.WidthFactor = attdef.WidthFactor
             If xmlAttribut.WidthFactor = 1 Then
                 xmlAttribut.WidthFactor = 0
             End If
-            xmlAttribut.UpsideDown = DirectCast(attdef, DBText).IsMirroredInY
-            xmlAttribut.Backwards = DirectCast(attdef, DBText).IsMirroredInX
-            xmlAttribut.Rotation = TORTERIO2DEngine.Math.Math.RadToDegree(DirectCast(attdef, DBText).Rotation)
+            xmlAttribut.UpsideDown = attdef.IsMirroredInY
+            xmlAttribut.Backwards = attdef.IsMirroredInX
+            xmlAttribut.Rotation = TORTERIO2DEngine.Math.Math.RadToDegree(attdef.Rotation)
             xmlAttribut.Color = ElementColor
             xmlAttribut.Invisible = attdef.Invisible
             xmlAttribut.AcadTag = attdef.Tag
             xmlAttribut.AcadEingAufforderung = attdef.Prompt
-            xmlAttribut.AcadVorgabe = DirectCast(attdef, DBText).TextString
-            xmlAttribut.BlockName = CType(Block, Teigha.DatabaseServices.SymbolTableRecord).Name
+            xmlAttribut.AcadVorgabe = attdef.TextString
+            xmlAttribut.BlockName = Block.Name
             xmlAttribut.LayerPlotable = layer.IsPlottable
             'Hier werden noch die Attributdefinitonen herausgelesen (nicht übergeben)
             xmlAttribut.AcadBezeichnung = ""
-            Dim Textstyle As Teigha.DatabaseServices.TextStyleTableRecord = TrAct.GetObject(DirectCast(attdef, DBText).TextStyleId, Teigha.DatabaseServices.OpenMode.ForRead)
+            Dim Textstyle As Teigha.DatabaseServices.TextStyleTableRecord = TrAct.GetObject(attdef.TextStyleId, Teigha.DatabaseServices.OpenMode.ForRead)
             If Textstyle IsNot Nothing Then
                 Dim desc As Teigha.GraphicsInterface.FontDescriptor = Textstyle.Font
                 Dim currFontSize As Integer = 12
                 Dim currFontStyle As New FontStyle
                 currFontStyle = FontStyle.Regular
-                Dim currFontName As String = CType(If(desc.TypeFace = "", "Arial", desc.TypeFace), String)
+                Dim currFontName As String = If(desc.TypeFace = "", "Arial", desc.TypeFace)
                 currFontSize = If(desc.PitchAndFamily = 0, 12, desc.PitchAndFamily)
                 If desc.Bold Then
                     currFontStyle = currFontStyle Or FontStyle.Bold
@@ -819,10 +819,10 @@ Module mBlockdefs
             Using cattdef As Teigha.DatabaseServices.AttributeDefinition = attdef.Clone
 
                 'Boundary ohne Drehung ermitteln
-                DirectCast(cattdef, DBText).Rotation = 0
+                cattdef.Rotation = 0
                 ' Same as for texts: the unrotated box of a disposable clone, so the definition
                 ' itself keeps its rotation.
-                Dim bound As Teigha.DatabaseServices.Extents3d? = DirectCast(cattdef, Teigha.GraphicsInterface.Drawable).Bounds
+                Dim bound As Teigha.DatabaseServices.Extents3d? = cattdef.Bounds
                 If bound.HasValue Then
                     Dim szWidth As Single = CType(bound.Value.MaxPoint.X - bound.Value.MinPoint.X, Single)
                     Dim szHeight As Single = CType(bound.Value.MaxPoint.Y - bound.Value.MinPoint.Y, Single)

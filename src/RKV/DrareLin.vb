@@ -541,7 +541,7 @@ Public Class DrareLin
             Theme = New TORTERIOTheme(ThemeName)
             XMLDoc.Themes.Add(Theme, Theme.ThemeName)
         Else
-            Theme = CType(XMLDoc.Themes(ThemeName), TORTERIOTheme)
+            Theme = XMLDoc.Themes(ThemeName)
         End If
 
         XMLDoc.DWGPath = AcadDoc.Name
@@ -662,7 +662,7 @@ Public Class DrareLin
                                         Theme = New TORTERIOTheme(pntBlkName)
                                         XMLDoc.Themes.Add(Theme, pntBlkName)
                                     Else
-                                        Theme = CType(XMLDoc.Themes(pntBlkName), TORTERIOTheme)
+                                        Theme = XMLDoc.Themes(pntBlkName)
                                     End If
 
                                     '+++ rebuild GraphNode-structure
@@ -670,7 +670,7 @@ Public Class DrareLin
                                     GraphNode.ImportedTheme = Theme.ThemeName
 
                                     '+++ get all Attributes
-                                    AttItems = CType(CType(resobj, RKVResultPoint), RKVResultObj).getAttributes(iTrAct, AttTransColl)
+                                    AttItems = resobj.getAttributes(iTrAct, AttTransColl)
                                     If AttItems IsNot Nothing AndAlso AttItems.Count > 0 Then
                                         For Each Attitem As RKVResultAttItem In AttItems
                                             AcadAtts.Add(Attitem.pNameTranslated, Attitem.pValue.Trim)
@@ -1520,8 +1520,8 @@ Public Class DrareLin
                     If CtbFileName.ToUpper.Contains("<VONLAYOUT>") Then
                         Dim styleSheetname As String = ""
                         Try
-                            styleSheetname = CType(CType(sourceLayout, Teigha.DatabaseServices.DBObject).AcadObject, AcadLayout).StyleSheet
-                            CType(CType(destLayout, Teigha.DatabaseServices.DBObject).AcadObject, AcadLayout).StyleSheet = styleSheetname
+                            styleSheetname = CType(sourceLayout.AcadObject, AcadLayout).StyleSheet
+                            CType(destLayout.AcadObject, AcadLayout).StyleSheet = styleSheetname
                         Catch ex As Exception
                             TORTERIOMessaging.MessageAdd("Das CTB-File kann nicht eingestellt werden (" & styleSheetname & ")" & vbCrLf & _
                                           "Dem zu plottenden Layout ist keine (oder keine gültige) ctb-Datei zugewiesen", "TORTERIO.RKV.DrareLin.getLayoutCopy", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
@@ -1530,7 +1530,7 @@ Public Class DrareLin
                     Else
                         If My.Computer.FileSystem.FileExists(CtbFileName) Then
                             Try
-                                CType(CType(destLayout, Teigha.DatabaseServices.DBObject).AcadObject, AcadLayout).StyleSheet = CtbFileName
+                                CType(destLayout.AcadObject, AcadLayout).StyleSheet = CtbFileName
                             Catch ex As Exception
                                 TORTERIOMessaging.MessageAdd("Das CTB-File kann nicht eingestellt werden (" & CtbFileName & ")" & vbCrLf & _
                                            "Derzeit einzig bekannter Workaround ist leider Zeichnung schliessen und neu oeffnen", "TORTERIO.RKV.DrareLin.getLayoutCopy", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
@@ -1585,7 +1585,7 @@ Public Class DrareLin
                             If tmpBldViewP IsNot Nothing Then
                                 tmpBldViewP.ViewTarget = srcViewP.ViewTarget
 
-                                CType(tmpBldViewP, Teigha.DatabaseServices.Entity).Layer = CType(srcViewP, Teigha.DatabaseServices.Entity).Layer
+                                tmpBldViewP.Layer = srcViewP.Layer
 
                                 tmpBldViewP.ViewHeight = srcViewP.ViewHeight
                                 tmpBldViewP.ViewCenter = srcViewP.ViewCenter
@@ -1595,7 +1595,7 @@ Public Class DrareLin
                                 tmpBldViewP.CenterPoint = srcViewP.CenterPoint
                                 ' The viewport gets the same displacement as the cloned entities,
                                 ' so its paper placement still matches the content it framed.
-                                CType(tmpBldViewP, Teigha.DatabaseServices.Entity).TransformBy(TrfMat)
+                                tmpBldViewP.TransformBy(TrfMat)
 
                                 tmpBldViewP.VisualStyleId = srcViewP.VisualStyleId
                                 tmpBldViewP.ThawAllLayersInViewport()

@@ -20,13 +20,12 @@ Module mBlockdefs
     Public Function GetBlockDefinition(ByVal Block As Teigha.DatabaseServices.BlockTableRecord, ByVal TrAct As Teigha.DatabaseServices.Transaction, ByVal xmlDoc As TORTERIO.TORTERIO2DEngine.TORTERIODocuments.ISHGDocument, ByVal segsize As Double) As ISHGGroupDefinition
         Dim geoGroup As TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGGroupDefinition = Nothing
         Dim GDefName As String = Block.Name
-        If (Not Block.IsAnonymous And Not Block.IsAProxy And Not Block.IsFromExternalReference And Not Block.IsFromExternalReference And Not Block.IsFromOverlayReference And Not Block.IsLayout) Then
+        If (Not Block.IsAnonymous And Not Block.IsAProxy And Not Block.IsFromExternalReference And Not Block.IsFromOverlayReference And Not Block.IsLayout) Then
             'Transformationamatrix
-            Dim ToBlockOriginMatrix As Teigha.Geometry.Matrix3d = New Teigha.Geometry.Matrix3d()
             ' Moves every element so the block origin lands at 0,0. With origin (100, 50, 7), a
             ' point at (110, 60) becomes (10, 10). The origin's Z is not applied, so elevations
             ' stay as drawn.
-            ToBlockOriginMatrix = Teigha.Geometry.Matrix3d.Displacement(New Teigha.Geometry.Vector3d(-1 * Block.Origin.X, -1 * Block.Origin.Y, 0))
+            Dim ToBlockOriginMatrix As Teigha.Geometry.Matrix3d = Teigha.Geometry.Matrix3d.Displacement(New Teigha.Geometry.Vector3d(-1 * Block.Origin.X, -1 * Block.Origin.Y, 0))
 
             geoGroup = New TORTERIO.TORTERIO2DEngine.TORTERIOGraphObjects.ISHGGroupDefinition(GDefName)
             geoGroup.BlockUnit = Block.Units.ToString()
@@ -305,15 +304,12 @@ Module mBlockdefs
             Dim layer As Teigha.DatabaseServices.LayerTableRecord = GetAcadLayer(Poly.LayerId, TrAct)
             Dim LayerColor As Color = layer.Color.ColorValue
             Dim PolyGuid As String = Guid.NewGuid.ToString
-            Dim PolyPointsString As String = ""
             Dim PointList As New List(Of TORTERIOGeometrics.TORTERIOPoint)
             ' SegTol is divided by 100 before use, so the caller's value is one hundred times the
             ' tolerance actually applied.
             Dim SegArrayCol As Point3dCollection = TORTERIOAcadConn.TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(Element, SegTol / 100, 0.001)
             For Each Pt As Point3d In SegArrayCol
-                Dim curpoint As Point3d = Pt
-                Dim Pta As New TORTERIOGeometrics.TORTERIOPoint(curpoint.X, curpoint.Y)
-                PolyPointsString &= Pta.X & "," & Pta.Y & vbCr
+                Dim Pta As New TORTERIOGeometrics.TORTERIOPoint(Pt.X, Pt.Y)
                 PointList.Add(Pta)
             Next
             Dim xmlPolyline As ISHGPolyLine = New ISHGPolyLine(PolyGuid, PointList.ToArray, False)
@@ -698,8 +694,7 @@ Module mBlockdefs
                 If Textstyle IsNot Nothing Then
                     Dim desc As Teigha.GraphicsInterface.FontDescriptor = Textstyle.Font
                     Dim currFontSize As Integer = 12
-                    Dim currFontStyle As New FontStyle
-                    currFontStyle = FontStyle.Regular
+                    Dim currFontStyle As FontStyle = FontStyle.Regular
                     ' An empty typeface falls back to Arial.
                     Dim currFontName As String = If(desc.TypeFace = "", "Arial", desc.TypeFace)
                     currFontSize = If(desc.PitchAndFamily = 0, 12, desc.PitchAndFamily)
@@ -800,8 +795,7 @@ Module mBlockdefs
             If Textstyle IsNot Nothing Then
                 Dim desc As Teigha.GraphicsInterface.FontDescriptor = Textstyle.Font
                 Dim currFontSize As Integer = 12
-                Dim currFontStyle As New FontStyle
-                currFontStyle = FontStyle.Regular
+                Dim currFontStyle As FontStyle = FontStyle.Regular
                 Dim currFontName As String = If(desc.TypeFace = "", "Arial", desc.TypeFace)
                 currFontSize = If(desc.PitchAndFamily = 0, 12, desc.PitchAndFamily)
                 If desc.Bold Then

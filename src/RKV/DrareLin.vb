@@ -437,8 +437,7 @@ Public Class DrareLin
                 If SelSet IsNot Nothing AndAlso SelSet.Count > 0 Then
                     Dim blkref As BlockReference = getObjectByObjectID(TrAct, SelSet.GetObjectIds(0), OpenMode.ForRead)
                     Dim btr As BlockTableRecord = getObjectByObjectID(TrAct, blkref.OwnerId, OpenMode.ForRead)
-                    Dim LayoutName As String = CType(getObjectByObjectID(TrAct, btr.LayoutId, OpenMode.ForRead), Layout).LayoutName
-                    ReturnValue = LayoutName
+                    ReturnValue = CType(getObjectByObjectID(TrAct, btr.LayoutId, OpenMode.ForRead), Layout).LayoutName
                 Else
                 End If
 
@@ -465,7 +464,6 @@ Public Class DrareLin
                                          DwfMarkBlockName As String, _
                                          DwfMarkBlockLayerName As String) As List(Of TORTERIOLayout)
         Dim ReturnValue As List(Of TORTERIOLayout)
-        Dim LayoutName As String = ""
         If AcadDoc IsNot Nothing AndAlso DwfMarkBlockName IsNot Nothing AndAlso DwfMarkBlockName.Length > 0 Then
             Dim TrAct As Transaction = Nothing
             Try
@@ -803,7 +801,6 @@ Public Class DrareLin
 
                         AcadDocCom.MSpace = True
 
-                        Dim ucs As BricscadDb.AcadUCS = Nothing
                         Try
                             ' Item throws when no UCS named "WCS" exists, and one is then created
                             ' with world origin and axes.
@@ -832,7 +829,6 @@ Public Class DrareLin
                         Dim ViewEdges3d2 As New TORTERIOAcadVPPoint(ViewpPaperCtr.X + (VPWidth / 2), ViewpPaperCtr.Y + (ViewP.ViewHeight / 2))
                         Dim ViewEdges3dPaper1 As New TORTERIOAcadVPPoint(ViewP.CenterPoint.X - ViewP.Width / 2, ViewP.CenterPoint.Y - ViewP.Height / 2)
                         Dim ViewEdges3dPaper2 As New TORTERIOAcadVPPoint(ViewP.CenterPoint.X + ViewP.Width / 2, ViewP.CenterPoint.Y + ViewP.Height / 2)
-                        ViewEdges3d2 = ViewEdges3d2
 
                         Dim pltvldtr As PlotSettingsValidator = PlotSettingsValidator.Current
                         Dim ViewPPlotSettings As PlotSettings = New PlotSettings(False)
@@ -842,7 +838,7 @@ Public Class DrareLin
                             ' before the media name is set. Example: "ISO A3 (420.00 x 297.00 MM)"
                             ' becomes "ISO_A3_(420.00_x_297.00_MM)". If setting the name fails,
                             ' paper size and margins come from a default PlotSettings.
-                            If Not PageFormat.ToLower.Contains("userdefined") Then PageFormat = PageFormat.Replace(" ", "_") Else PageFormat = PageFormat
+                            If Not PageFormat.ToLower.Contains("userdefined") Then PageFormat = PageFormat.Replace(" ", "_")
 
                             pltvldtr.SetPlotConfigurationName(ViewPPlotSettings, DrareLinSettings.RKVConfExport_DwfPrinter, PageFormat)
                         Catch ex As Exception
@@ -986,7 +982,6 @@ Public Class DrareLin
                             AcadDocCom.MSpace = False
                             AcadDocCom.MSpace = True
 
-                            Dim ucs As BricscadDb.AcadUCS = Nothing
                             Try
                                 AcadDocCom.ActiveUCS = AcadDocCom.UserCoordinateSystems.Item("WCS")
                             Catch ex As Exception
@@ -1007,7 +1002,6 @@ Public Class DrareLin
 
 
                             Dim VPHeight As Double = VP2Plot.ViewHeight
-                            Dim vpwidth1 As Double = VP2Plot.ViewHeight * (VP2Plot.Width / VP2Plot.Height)
                             Dim PltFrmP1 As Teigha.Geometry.Point3d = New Teigha.Geometry.Point3d(ViewpPaperCtr.X - VPWidth / 2, ViewpPaperCtr.Y - VPHeight / 2, 0)
                             Dim PltFrmP2 As Teigha.Geometry.Point3d = New Teigha.Geometry.Point3d(ViewpPaperCtr.X + VPWidth / 2, ViewpPaperCtr.Y - VPHeight / 2, 0)
                             Dim PltFrmP3 As Teigha.Geometry.Point3d = New Teigha.Geometry.Point3d(ViewpPaperCtr.X + VPWidth / 2, ViewpPaperCtr.Y + VPHeight / 2, 0)
@@ -1058,7 +1052,6 @@ Public Class DrareLin
              SegSize As Double) As Boolean
         Dim ReturnValue As Boolean = True
         Dim ImageFile As String = String.Empty
-        Dim fnr As Integer = 0
 
         Try
             '+++ Get symbol informations 
@@ -1193,7 +1186,6 @@ Public Class DrareLin
                         XIcon.TransparentColor = Nothing
                     End Try
                 End If
-                fnr += 1
                 '+++ check for existing PointXmlFields in Theme and Add description to theme
                 For i As Integer = 0 To GraphNode.ImportedValues.Count - 1
 
@@ -1226,7 +1218,7 @@ Public Class DrareLin
                     Dim BTR As BlockTableRecord = tmpTrAct.GetObject(TmpBlkRef.BlockTableRecord, OpenMode.ForRead)
                     '+++ we might need a group definition
                     Dim GGroupDef As ISHGGroupDefinition = mBlockdefs.GetBlockDefinition(BTR, tmpTrAct, GraphDoc, SegSize / System.Math.Abs(TmpBlkRef.ScaleFactors.X))
-                    Dim GrDef As ISHGGroupDefinition = GraphDoc.AddGroupDefiniton(ResAcadBlkName, GGroupDef)
+                    GraphDoc.AddGroupDefiniton(ResAcadBlkName, GGroupDef)
                 End If
 
                 Dim GrInst As ISHGGroupInstance = GraphDoc.AddGroupInstance(ResAcadBlkName & "_" & Hex(ResPntObj.pOrigEntID.Handle.Value) & "_" & ResPntObj.XRefHandle, TmpBlkRef.Name, torterioPt)
@@ -1555,9 +1547,6 @@ Public Class DrareLin
                         ' Content is shifted so that the source layout's lower-left extent lands
                         ' at (1,1). Example: a minimum at (-20, 5) gives the vector (21, -4).
                         TrfMat = Teigha.Geometry.Matrix3d.Displacement(New Teigha.Geometry.Vector3d(-(SourceExt.MinPoint.X - 1), -(SourceExt.MinPoint.Y - 1), 0))
-
-
-                        Dim pltvldtr As PlotSettingsValidator = PlotSettingsValidator.Current
 
                         Dim srcViewP As Viewport = Nothing
                         Dim tmpBldViewP As Viewport = Nothing
@@ -2037,7 +2026,6 @@ GO
             mydbconn.Open()
         End If
         Dim mydbcmd As New System.Data.OleDb.OleDbCommand(SQLString, mydbconn)
-        SQLString = SQLString
         ' The statement is recorded before it runs, so a statement that fails still appears in the
         ' SQL file written by exportGeom. The shared connection is opened if needed and left open.
         RKVConfigDb.AllSQLCmdStBld.Append(SQLString & vbCrLf)

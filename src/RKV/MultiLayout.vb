@@ -19,7 +19,6 @@ Public Class MultiLayout
 
         Try
 
-            Dim dwgPnts As Teigha.Geometry.Point2dCollection = Nothing
             Dim OutDir = My.Settings.ExportDwfXml_OutputDirectory
 
             If RebuildStructure Then

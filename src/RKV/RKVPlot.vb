@@ -47,7 +47,6 @@ Public Class RKVPlot
 
             Dim LayerTable As Teigha.DatabaseServices.LayerTable = myTr.GetObject(acaddoc.Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForWrite)
 
-            Dim col As Specialized.StringCollection = New Specialized.StringCollection()
             For Each id As ObjectId In LayerTable
                 Dim layRec As LayerTableRecord = myTr.GetObject(id, OpenMode.ForWrite)
                 ' Matches "0" itself, xref layers like "Plan|0", and bound xref layers like
@@ -93,7 +92,6 @@ Public Class RKVPlot
                 myTr = acaddoc.Database.TransactionManager.StartTransaction
 
                 Dim LayerTable As Teigha.DatabaseServices.LayerTable = myTr.GetObject(acaddoc.Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForWrite)
-                Dim col As Specialized.StringCollection = New Specialized.StringCollection()
                 For Each id As ObjectId In LayerTable
                     Dim layRec As LayerTableRecord = myTr.GetObject(id, OpenMode.ForWrite)
                     ' StringDictionary keys are not case-sensitive, so a name matches in any case.
@@ -165,8 +163,7 @@ Public Class RKVPlot
                     DWFFilename = DWFFilename.Replace("\\", "\")
                 End If
 
-                Dim ComLayout As BricscadDb.AcadLayout
-                ComLayout = PlotLayout.AcadObject
+                Dim ComLayout As BricscadDb.AcadLayout = PlotLayout.AcadObject
                 ' The layout is made active before ZoomExtents, so the zoom applies to this
                 ' layout.
                 TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(AcadDoc, False).ActiveLayout = ComLayout

@@ -116,10 +116,9 @@ Public Module cHatchOutline
                                 Next
                                 Poly.Closed = True
 
-                                Dim tcurv As Curve = Poly
                                 ' Polyline loops get a hundredth of SegSize as the segment value
                                 ' (40 gives 0.4), while curve-edge loops below use SegSize itself.
-                                Dim testP As Point3dCollection = TORTERIOAcadConn.TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(tcurv, SegSize / 100.0, 0.001)
+                                Dim testP As Point3dCollection = TORTERIOAcadConn.TORTERIOCurveSegmented.CurveToPoints_SegArcsOnly(Poly, SegSize / 100.0, 0.001)
 
                                 For Each tPPP As Point3d In testP
                                     hatchPoly.AddVertexAt(hatchPoly.NumberOfVertices, New Point2d(tPPP.X, tPPP.Y), 0, 0, 0)
@@ -184,8 +183,7 @@ Public Module cHatchOutline
                                                     ' parameter origin, not from the arc's start angle.
                                                     Dim tCircl As New Circle(New Point3d(Arc.Center.X, Arc.Center.Y, 0), New Vector3d(0, 0, 1), Arc.Radius)
 
-                                                    Dim tcurv As Curve = tCircl
-                                                    Dim testP As Point3dCollection = TORTERIOAcadConn.TORTERIOAcTools.CurveToPoints(tcurv, SegSize, False, True)
+                                                    Dim testP As Point3dCollection = TORTERIOAcadConn.TORTERIOAcTools.CurveToPoints(tCircl, SegSize, False, True)
 
                                                     For Each tPPP As Point3d In testP
                                                         hatchPoly.AddVertexAt(hatchPoly.NumberOfVertices, New Point2d(tPPP.X, tPPP.Y), 0, 0, 0)
@@ -205,8 +203,7 @@ Public Module cHatchOutline
                                                     tEllip.StartAngle = Arc.StartAngle
                                                     tEllip.EndAngle = Arc.EndAngle
 
-                                                    Dim tcurv As Curve = tEllip
-                                                    Dim testP As Point3dCollection = TORTERIOAcadConn.TORTERIOAcTools.CurveToPoints(tcurv, SegSize, False, True)
+                                                    Dim testP As Point3dCollection = TORTERIOAcadConn.TORTERIOAcTools.CurveToPoints(tEllip, SegSize, False, True)
 
                                                     For Each tPPP As Point3d In testP
                                                         hatchPoly.AddVertexAt(hatchPoly.NumberOfVertices, New Point2d(tPPP.X, tPPP.Y), 0, 0, 0)

@@ -817,7 +817,7 @@ Public Class DrareLin
                         AcadDocCom.Regen(BricscadDb.AcRegenType.acAllViewports)
 
                         Dim ViewpPaperCtr As New Teigha.Geometry.Point3d(ViewP.ViewCenter.X, ViewP.ViewCenter.Y, 0)
-                        ViewpPaperCtr = mmath.RotateVector(New Teigha.Geometry.Point3d(0, 0, 0), ViewpPaperCtr, ViewP.TwistAngle * -1)
+                        ViewpPaperCtr = mmath.RotateVector(Teigha.Geometry.Point3d.Origin, ViewpPaperCtr, ViewP.TwistAngle * -1)
                         ViewpPaperCtr = New Teigha.Geometry.Point3d(VPWEcs(0), VPWEcs(1), 0)
                         ' Model-space width is the paper width times the view scale. Example: a
                         ' 200 x 100 paper viewport with ViewHeight 500 has a scale of 5, so the
@@ -997,7 +997,7 @@ Public Class DrareLin
 
 
                             Dim ViewpPaperCtr As New Teigha.Geometry.Point3d(VP2Plot.ViewCenter.X, VP2Plot.ViewCenter.Y, 0)
-                            ViewpPaperCtr = mmath.RotateVector(New Teigha.Geometry.Point3d(0, 0, 0), ViewpPaperCtr, ViewP.TwistAngle * -1)
+                            ViewpPaperCtr = mmath.RotateVector(Teigha.Geometry.Point3d.Origin, ViewpPaperCtr, ViewP.TwistAngle * -1)
                             ViewpPaperCtr = New Teigha.Geometry.Point3d(VPWEcs(0), VPWEcs(1), 0)
 
 

@@ -181,7 +181,7 @@ Public Module cHatchOutline
                                                     ' A full circle is rebuilt from centre and radius
                                                     ' only, so its points start from the circle's own
                                                     ' parameter origin, not from the arc's start angle.
-                                                    Dim tCircl As New Circle(New Point3d(Arc.Center.X, Arc.Center.Y, 0), New Vector3d(0, 0, 1), Arc.Radius)
+                                                    Dim tCircl As New Circle(New Point3d(Arc.Center.X, Arc.Center.Y, 0), Vector3d.ZAxis, Arc.Radius)
 
                                                     Dim testP As Point3dCollection = TORTERIOAcadConn.TORTERIOAcTools.CurveToPoints(tCircl, SegSize, False, True)
 
@@ -199,7 +199,7 @@ Public Module cHatchOutline
                                                 ' and segmented like the circle; open ones are
                                                 ' sampled like other curves.
                                                 If edge.IsClosed Then
-                                                    Dim tEllip As New Ellipse(New Point3d(Arc.Center.X, Arc.Center.Y, 0), New Vector3d(0, 0, 1), New Vector3d(Arc.MajorAxis.X, Arc.MajorAxis.Y, 0) * Arc.MajorRadius, Arc.MinorRadius / Arc.MajorRadius, Arc.StartAngle, Arc.EndAngle)
+                                                    Dim tEllip As New Ellipse(New Point3d(Arc.Center.X, Arc.Center.Y, 0), Vector3d.ZAxis, New Vector3d(Arc.MajorAxis.X, Arc.MajorAxis.Y, 0) * Arc.MajorRadius, Arc.MinorRadius / Arc.MajorRadius, Arc.StartAngle, Arc.EndAngle)
                                                     tEllip.StartAngle = Arc.StartAngle
                                                     tEllip.EndAngle = Arc.EndAngle
 
@@ -346,7 +346,7 @@ Public Module cHatchOutline
 
                                             Dim tStartAng As Double = Arc.StartAngle
                                             Dim tendAng As Double = Arc.EndAngle
-                                            Dim tAxis As Vector3d = New Vector3d(0, 0, 1)
+                                            Dim tAxis As Vector3d = Vector3d.ZAxis
 
                                             If Arc.IsClockWise Then
                                                 tStartAng = Arc.StartAngle - PI
@@ -359,7 +359,7 @@ Public Module cHatchOutline
                                             tret.Add(tArc)
                                         Else
 
-                                            Dim tCircl As New Circle(New Point3d(Arc.Center.X, Arc.Center.Y, 0), New Vector3d(0, 0, 1), Arc.Radius)
+                                            Dim tCircl As New Circle(New Point3d(Arc.Center.X, Arc.Center.Y, 0), Vector3d.ZAxis, Arc.Radius)
 
                                             tret.Add(tCircl)
                                         End If
@@ -398,7 +398,7 @@ Public Module cHatchOutline
                                         ' length equals the major radius (radius 5 along X gives
                                         ' (5,0,0)). The ratio is minor over major, e.g. 2 / 5 =
                                         ' 0.4.
-                                        Dim tEllip As New Ellipse(New Point3d(Arc.Center.X, Arc.Center.Y, 0), New Vector3d(0, 0, 1), New Vector3d(Arc.MajorAxis.X, Arc.MajorAxis.Y, 0) * Arc.MajorRadius, Arc.MinorRadius / Arc.MajorRadius, Arc.StartAngle, Arc.EndAngle)
+                                        Dim tEllip As New Ellipse(New Point3d(Arc.Center.X, Arc.Center.Y, 0), Vector3d.ZAxis, New Vector3d(Arc.MajorAxis.X, Arc.MajorAxis.Y, 0) * Arc.MajorRadius, Arc.MinorRadius / Arc.MajorRadius, Arc.StartAngle, Arc.EndAngle)
                                         tEllip.StartAngle = Arc.StartAngle
                                         tEllip.EndAngle = Arc.EndAngle
                                         tret.Add(tEllip)
